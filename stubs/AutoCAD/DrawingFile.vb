@@ -22,10 +22,28 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return v = "1" OrElse v = "true"
         End Function
 
+        ''' <summary>
+        ''' The file that the path names on a Windows host, where "\" separates folders and case does
+        ''' not count: each part of the path is looked up without regard to case.
+        ''' </summary>
+        Friend Function ResolvePath(fileName As String) As String
+            Dim full = Path.GetFullPath(fileName.Replace("\", "/"))
+            If File.Exists(full) Then Return full
+            Dim resolved = Path.GetPathRoot(full)
+            For Each part In full.Substring(resolved.Length).Split("/"c)
+                Dim match = If(Directory.Exists(resolved), Directory.GetFileSystemEntries(resolved).FirstOrDefault(Function(e) String.Equals(Path.GetFileName(e), part, StringComparison.OrdinalIgnoreCase)), Nothing)
+                resolved = If(match, Path.Combine(resolved, part))
+            Next
+            Return resolved
+        End Function
+
         Public Sub Read(db As Database, fileName As String)
             Dim doc As XDocument
+            fileName = ResolvePath(fileName)
             Try
-                doc = XDocument.Load(fileName)
+                Using stream = File.OpenRead(fileName)
+                    doc = XDocument.Load(stream)
+                End Using
             Catch ex As System.Exception
                 Throw New AcException(ErrorStatus.FileAccessErr, "Cannot read drawing file " & fileName & ": " & ex.Message)
             End Try
@@ -94,7 +112,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If dimStyle IsNot Nothing Then db.Dimstyle = dimStyle.ObjectId
             Dim textStyle = db.TextStyles.Find(Attr(header, "Dimtxsty", "Standard"))
             If textStyle IsNot Nothing Then db.Dimtxsty = textStyle.ObjectId
-            db.Filename = Path.GetFullPath(fileName)
+            db.Filename = fileName
         End Sub
 
         Private Sub ReadValues(e As XElement, ps As PlotSettings, ParamArray known As String())

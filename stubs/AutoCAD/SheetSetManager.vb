@@ -31,12 +31,16 @@ Namespace ACSMCOMPONENTS25Lib
             Element = NewElement(CType(owner, AcSmPersist).Element.OwnerDocument, Me.GetType().Name)
         End Sub
 
+        ''' <summary>The child element with that propname: a value (AcSmProp) or an object.</summary>
+        Private Function Find(propname As String, isValue As Boolean) As XmlElement
+            Return Element.ChildNodes.OfType(Of XmlElement)().FirstOrDefault(Function(e) (e.Name = "AcSmProp") = isValue AndAlso e.GetAttribute("propname") = propname)
+        End Function
         Friend Function GetProp(name As String) As String
-            Dim p = Element.SelectSingleNode("AcSmProp[@propname='" & name & "']")
+            Dim p = Find(name, True)
             Return If(p Is Nothing, "", p.InnerText)
         End Function
         Friend Sub SetProp(name As String, value As String)
-            Dim p = CType(Element.SelectSingleNode("AcSmProp[@propname='" & name & "']"), XmlElement)
+            Dim p = Find(name, True)
             If p Is Nothing Then
                 p = Element.OwnerDocument.CreateElement("AcSmProp")
                 p.SetAttribute("propname", name)
@@ -45,7 +49,7 @@ Namespace ACSMCOMPONENTS25Lib
             p.InnerText = value
         End Sub
         Friend Function Child(propname As String) As XmlElement
-            Return CType(Element.SelectSingleNode("*[@propname='" & propname & "' and name()!='AcSmProp']"), XmlElement)
+            Return Find(propname, False)
         End Function
         ''' <summary>Attaches obj as the child named propname, in place of the one there.</summary>
         Friend Sub SetChild(propname As String, obj As AcSmPersist)
@@ -314,7 +318,7 @@ Namespace ACSMCOMPONENTS25Lib
 
     Public Class AcSmDatabase
         Implements IAcSmDatabase
-        Friend ReadOnly Document As New XmlDocument
+        Friend ReadOnly Document As New XmlDocument With {.PreserveWhitespace = True}
         Friend FileName As String
         Private locks As Integer
 
