@@ -102,3 +102,36 @@ Public Module Support
         Return xml
     End Function
 End Module
+
+''' <summary>The sheet set sample in a folder of its own, to change and to run the creator on.</summary>
+Public Class SheetSetSample
+    Public ReadOnly Folder As String = CopySample()
+    Public ReadOnly Property Workbook As String
+        Get
+            Return Path.Combine(Folder, "Sample.xlsx")
+        End Get
+    End Property
+    Public ReadOnly Property Dst As String
+        Get
+            Return Path.Combine(Folder, "Sample Project.dst")
+        End Get
+    End Property
+
+    ''' <summary>Changes the workbook: change gets its tabs by name.</summary>
+    Public Sub Edit(change As Action(Of OfficeOpenXml.ExcelWorksheets))
+        Using package As New OfficeOpenXml.ExcelPackage(New FileInfo(Workbook))
+            change(package.Workbook.Worksheets)
+            package.Save()
+        End Using
+    End Sub
+
+    ''' <summary>Runs the scripted creator command in the console with these answers after it.</summary>
+    Public Function Run(command As String, ParamArray answers As String()) As String
+        Return RunConsole(NetLoad(AppDll) & vbLf & command & vbLf & String.Join(vbLf, answers.Concat({Workbook})))
+    End Function
+
+    Public Function Drawings() As String()
+        Dim sheets = Path.Combine(Folder, "Sheets")
+        Return If(Directory.Exists(sheets), Directory.GetFiles(sheets, "*.dwg", SearchOption.AllDirectories), {})
+    End Function
+End Class

@@ -1902,11 +1902,11 @@ NextSheet:
         End Sub
         ''' <summary>
         ''' Resolves a path against the spreadsheet folder. With currentPath "D:\Proj": "." gives
-        ''' "D:\Proj"; ".\S", "\S" and "S" all give "D:\Proj\S"; drive and UNC paths are unchanged;
-        ''' empty stays empty.
+        ''' "D:\Proj"; ".\S", "\S" and "S" all give "D:\Proj\S"; drive and UNC paths, and rooted paths
+        ''' of a Unix host ("/home/..."), are unchanged; empty stays empty.
         ''' </summary>
         Private Sub AddFullNameToPath(ByRef filePath1 As String, Optional DirectoryOnly As Boolean = False)
-            If filePath1 Like "?:\*" OrElse filePath1 Like "\\*" Then
+            If filePath1 Like "?:\*" OrElse filePath1 Like "\\*" OrElse filePath1 Like "/*" Then
             ElseIf filePath1 = "." Then
                 filePath1 = currentPath
             ElseIf filePath1 Like ".\*" Then

@@ -11,8 +11,8 @@ Public Class StartUp_Class_1
     Implements IExtensionApplication
 
     Public Shared mLicense As Licensing.License
-    Friend Const TrialKey As String = "Software\Northwind Tools\Sheet Set Creator"
-    Friend Const TrialDays As Integer = 30
+    Private Const TrialKey As String = "Software\Northwind Tools\Sheet Set Creator"
+    Private Const TrialDays As Integer = 30
 
     Public Sub Initialize() Implements IExtensionApplication.Initialize
         mLicense = Licensing.LicenseServer.Check("SheetSetCreator")
