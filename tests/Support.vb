@@ -86,7 +86,7 @@ Public Module Support
 
     ''' <summary>Presses the button of the form with that text.</summary>
     Public Function Press(form As Form, text As String) As Boolean
-        Dim button = AllControls(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = text)
+        Dim button = AllControls(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso b.Text.Replace("&", "") = text)
         If button Is Nothing Then Return False
         button.PerformClick()
         Return True

@@ -1766,6 +1766,8 @@ NextSheet:
                         If bk1.XrefStatus <> XrefStatus.NotAnXref Then
 
                             Dim fp1 = bk1.PathName
+                            ' The xref already attached under this file's name is used again.
+                            If bk1.Name.Equals(Path.GetFileNameWithoutExtension(xrefItem.filepath), StringComparison.OrdinalIgnoreCase) Then btrPS1 = bk1
                         End If
                     Catch : End Try
                 Catch : End Try
