@@ -51,6 +51,15 @@ Public Class BrimeBexTests
         Assert.Equal("Drawing path is empty", Assert.ThrowsAny(Of Exception)(Function() Commands.GetLayouts("")).Message)
         Assert.Equal("Drawing not found: /nowhere/x.dwg", Assert.ThrowsAny(Of Exception)(Function() Commands.GetLayouts("/nowhere/x.dwg")).Message)
         Assert.Contains("Accoreconsole doesn't return output", Assert.ThrowsAny(Of Exception)(Function() Commands.GetBlockDefinitionHandle(sample, "Roof")).Message)
+        Using key = Registry.LocalMachine.OpenSubKey(AcCoreConsole.Program.RegistryKey, True)
+            Dim location = key.GetValue("AcadLocation")
+            key.SetValue("AcadLocation", "/nowhere")
+            Try
+                Assert.Equal("Accoreconsole not found", Assert.ThrowsAny(Of Exception)(Function() Commands.GetLayouts(sample)).Message)
+            Finally
+                key.SetValue("AcadLocation", location)
+            End Try
+        End Using
     End Sub
 
     <Fact>

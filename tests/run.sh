@@ -6,7 +6,8 @@ cd "$(dirname "$0")/.."
 dotnet build tests/Tests.vbproj -nologo -v q
 export MONO_IOMAP=all
 mono stubs/AcCoreConsole/bin/Debug/net48/accoreconsole.exe /register
-runner=$(find ~/.nuget/packages/xunit.runner.console/2.9.3 -name xunit.console.exe -path '*net472*' | head -1)
+packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: *//')
+runner=$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 set +e
 xvfb-run -a mono "$runner" tests/bin/Debug/net48/Tests.dll -noshadow -parallel none | tee tests/out.log
 status=${PIPESTATUS[0]}

@@ -59,6 +59,9 @@ Namespace AcCoreConsole
                     RunCommand(token)
                 End If
             Loop
+            For Each application In instances.Values.OfType(Of IExtensionApplication)()
+                application.Terminate()
+            Next
             Return 0
         End Function
 
