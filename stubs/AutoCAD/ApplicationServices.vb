@@ -10,8 +10,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
         Private Shared ReadOnly variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
             {"ACADVER", "25.1s (stand-in)"},
             {"SECURELOAD", 1},
-            {"XREFLAYER", ""},
-            {"FILEDIA", 1}
+            {"XREFLAYER", ""}
         }
         Public Shared ReadOnly Property DocumentManager As New DocumentCollection
 
@@ -32,11 +31,6 @@ End Namespace
 
 Namespace Autodesk.AutoCAD.ApplicationServices
     Public NotInheritable Class Application
-        Public Shared ReadOnly Property DocumentManager As DocumentCollection
-            Get
-                Return Core.Application.DocumentManager
-            End Get
-        End Property
         Public Shared Function ShowModalDialog(form As Form) As DialogResult
             Return form.ShowDialog()
         End Function

@@ -10,19 +10,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     Public Enum FileOpenMode
-        OpenTryForReadShare = 1
         OpenForReadAndWriteNoShare = 2
-        OpenForReadAndReadShare = 3
         OpenForReadAndAllShare = 4
     End Enum
 
     Public Enum DuplicateRecordCloning
         Ignore = 1
-        Replace = 2
     End Enum
 
     Public Enum XrefStatus
@@ -39,8 +35,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum DxfCode
         Text = 1
-        Int32 = 90
-        Real = 40
     End Enum
 
     Public Enum DwgVersion
@@ -68,11 +62,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property IsValid As Boolean
             Get
                 Return Obj IsNot Nothing AndAlso Obj.Db IsNot Nothing
-            End Get
-        End Property
-        Public ReadOnly Property Handle As Handle
-            Get
-                Return Obj.Handle
             End Get
         End Property
         Public Function GetObject(mode As OpenMode) As DBObject
@@ -251,14 +240,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Xml As XElement
         Friend LayerName As String = "0"
 
-        Public Property Layer As String
-            Get
-                Return LayerName
-            End Get
-            Set(value As String)
-                LayerName = value
-            End Set
-        End Property
         Public Property LayerId As ObjectId
             Get
                 Return Db.Layers(LayerName)
@@ -280,11 +261,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property BlockTableRecord As ObjectId
             Get
                 Return Block.ObjectId
-            End Get
-        End Property
-        Public ReadOnly Property Name As String
-            Get
-                Return Block.Name
             End Get
         End Property
     End Class
@@ -392,7 +368,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class Layout
         Inherits PlotSettings
         Public Property LayoutName As String = ""
-        Public Property TabOrder As Integer
         Friend Block As BlockTableRecord
 
         Public Sub New()
@@ -407,7 +382,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Block = CType(blockTableRecordId.Obj, BlockTableRecord)
             Block.LayoutObj = Me
             ModelType = Block.Name.Equals(BlockTableRecord.ModelSpace, StringComparison.OrdinalIgnoreCase)
-            TabOrder = db.LayoutDict.Count
             db.LayoutDict.SetAt(LayoutName, Me)
         End Sub
         ''' <summary>Copies the plot settings and the name of the source layout.</summary>

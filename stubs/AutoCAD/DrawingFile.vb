@@ -95,7 +95,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If lay.Block Is Nothing Then Throw New AcException(ErrorStatus.KeyNotFound, "Layout " & lay.LayoutName & " names no block")
                 lay.Block.LayoutObj = lay
                 lay.ModelType = lay.Block.Name.Equals(BlockTableRecord.ModelSpace, StringComparison.OrdinalIgnoreCase)
-                lay.TabOrder = db.LayoutDict.Count
                 db.LayoutDict.Entries.Add(New KeyValuePair(Of String, DBObject)(lay.LayoutName, lay))
             Next
             For Each e In root.Elements("Dictionary")

@@ -5,8 +5,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Enum PromptStatus
         None = 5000
         OK = 5100
-        Keyword = -5005
-        [Error] = -5001
         Cancel = -5002
     End Enum
 

@@ -9,7 +9,6 @@ Namespace Autodesk.AutoCAD.Runtime
         InvalidInput = 8
         FileAccessErr = 11
         DuplicateRecordName = 94
-        NotImplementedYet = 63
         InvalidDwgVersion = 112
     End Enum
 
@@ -47,9 +46,6 @@ Namespace Autodesk.AutoCAD.Runtime
             Me.GroupName = groupName
             Me.GlobalName = globalName
             Me.Flags = flags
-        End Sub
-        Public Sub New(globalName As String)
-            MyClass.New("", globalName, CommandFlags.Modal)
         End Sub
     End Class
 

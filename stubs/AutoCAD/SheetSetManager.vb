@@ -140,10 +140,8 @@ Namespace ACSMCOMPONENTS25Lib
     Public Interface IAcSmComponent
         Function GetName() As String
         Sub SetName(name As String)
-        Function GetDesc() As String
         Sub SetDesc(desc As String)
         Function GetCustomPropertyBag() As AcSmCustomPropertyBag
-        Function GetDatabase() As IAcSmDatabase
     End Interface
 
     Public Interface IAcSmSheet
@@ -156,7 +154,6 @@ Namespace ACSMCOMPONENTS25Lib
         Sub SetRevisionDate(revisionDate As String)
         Sub SetIssuePurpose(purpose As String)
         Sub SetCategory(category As String)
-        Function GetLayout() As AcSmAcDbLayoutReference
     End Interface
 
     Public Interface IAcSmSubset
@@ -194,10 +191,7 @@ Namespace ACSMCOMPONENTS25Lib
     Public Class AcSmComponent
         Inherits AcSmPersist
         Implements IAcSmSheetSet2, IAcSmSheet
-        Private database As AcSmDatabase
-
-        Friend Sub New(db As AcSmDatabase, e As XmlElement)
-            database = db
+        Friend Sub New(e As XmlElement)
             Element = e
         End Sub
 
@@ -207,17 +201,11 @@ Namespace ACSMCOMPONENTS25Lib
         Public Sub SetName(name As String) Implements IAcSmComponent.SetName
             SetProp("Name", name)
         End Sub
-        Public Function GetDesc() As String Implements IAcSmComponent.GetDesc
-            Return GetProp("Desc")
-        End Function
         Public Sub SetDesc(desc As String) Implements IAcSmComponent.SetDesc
             SetProp("Desc", desc)
         End Sub
         Public Function GetCustomPropertyBag() As AcSmCustomPropertyBag Implements IAcSmComponent.GetCustomPropertyBag
             Return GetOrAddChild(Of AcSmCustomPropertyBag)("CustomPropertyBag")
-        End Function
-        Public Function GetDatabase() As IAcSmDatabase Implements IAcSmComponent.GetDatabase
-            Return database
         End Function
 
         Public Function GetNumber() As String Implements IAcSmSheet.GetNumber
@@ -244,12 +232,9 @@ Namespace ACSMCOMPONENTS25Lib
         Public Sub SetCategory(category As String) Implements IAcSmSheet.SetCategory
             SetProp("Category", category)
         End Sub
-        Public Function GetLayout() As AcSmAcDbLayoutReference Implements IAcSmSheet.GetLayout
-            Return Wrap(Of AcSmAcDbLayoutReference)(Child("Layout"))
-        End Function
 
         Public Function CreateSubset(name As String, desc As String) As IAcSmSubset Implements IAcSmSubset.CreateSubset
-            Dim subset As New AcSmComponent(database, NewElement(Element.OwnerDocument, "AcSmSubset"))
+            Dim subset As New AcSmComponent(NewElement(Element.OwnerDocument, "AcSmSubset"))
             subset.SetName(name)
             subset.SetDesc(desc)
             Element.AppendChild(subset.Element)
@@ -268,7 +253,7 @@ Namespace ACSMCOMPONENTS25Lib
             SetChild("DefDwtLayout", layout)
         End Sub
         Public Function ImportSheet(layout As AcSmAcDbLayoutReference) As IAcSmSheet Implements IAcSmSubset.ImportSheet
-            Dim sheet As New AcSmComponent(database, NewElement(Element.OwnerDocument, "AcSmSheet"))
+            Dim sheet As New AcSmComponent(NewElement(Element.OwnerDocument, "AcSmSheet"))
             sheet.SetChild("Layout", layout)
             Return sheet
         End Function
@@ -276,7 +261,7 @@ Namespace ACSMCOMPONENTS25Lib
             Element.InsertBefore(CType(newComponent, AcSmComponent).Element, If(beforeComponent Is Nothing, Nothing, CType(beforeComponent, AcSmComponent).Element))
         End Sub
         Public Function GetSheets() As List(Of IAcSmSheet) Implements IAcSmSubset.GetSheets
-            Return (From e As XmlElement In Element.SelectNodes(".//AcSmSheet") Select CType(New AcSmComponent(database, e), IAcSmSheet)).ToList()
+            Return (From e As XmlElement In Element.SelectNodes(".//AcSmSheet") Select CType(New AcSmComponent(e), IAcSmSheet)).ToList()
         End Function
 
         Public Sub SetProjectName(name As String) Implements IAcSmSheetSet.SetProjectName
@@ -310,7 +295,6 @@ Namespace ACSMCOMPONENTS25Lib
 
     Public Interface IAcSmDatabase
         Function GetSheetSet() As IAcSmSheetSet
-        Function GetFileName() As String
         Sub LockDb(owner As Object)
         ''' <summary>Unlocking with commit saves the .dst file.</summary>
         Sub UnlockDb(owner As Object, Optional commit As Boolean = True)
@@ -323,10 +307,7 @@ Namespace ACSMCOMPONENTS25Lib
         Private locks As Integer
 
         Public Function GetSheetSet() As IAcSmSheetSet Implements IAcSmDatabase.GetSheetSet
-            Return New AcSmComponent(Me, CType(Document.DocumentElement.SelectSingleNode("AcSmSheetSet"), XmlElement))
-        End Function
-        Public Function GetFileName() As String Implements IAcSmDatabase.GetFileName
-            Return FileName
+            Return New AcSmComponent(CType(Document.DocumentElement.SelectSingleNode("AcSmSheetSet"), XmlElement))
         End Function
         Public Sub LockDb(owner As Object) Implements IAcSmDatabase.LockDb
             locks += 1
