@@ -1,8 +1,6 @@
 Namespace Toolbox
 Public Class FilePathTool
     Public Enum RelativePathFormat
-        ''' <summary>sub\file.dwg</summary>
-        Plain
         ''' <summary>.\sub\file.dwg</summary>
         Dot
     End Enum

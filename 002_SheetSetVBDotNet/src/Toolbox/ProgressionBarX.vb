@@ -1,12 +1,10 @@
 Namespace Toolbox
 ''' <summary>
 ''' A progress window: a message, a bar from 0 to 100, the elapsed time (lbTime, with its caption
-''' Label1) and a Cancel button. DisplayForm is the window that the caller shows.
+''' Label1) and a Cancel button that DisableCancel turns off. DisplayForm is the window that the caller shows.
 ''' </summary>
 Public Class ProgressionBarX
     Public ReadOnly Property DisplayForm As Form
-    ''' <summary>True once the user has pressed Cancel.</summary>
-    Public ReadOnly Property Cancelled As Boolean
     Private ReadOnly lbMessage As New Label With {.Name = "lbMessage", .Left = 10, .Top = 10, .Width = 400, .Height = 45}
     Private ReadOnly pbProgress As New ProgressBar With {.Name = "pbProgress", .Left = 10, .Top = 60, .Width = 400, .Height = 20}
     Private ReadOnly Label1 As New Label With {.Name = "Label1", .Text = "Elapsed time:", .Left = 10, .Top = 90, .Width = 90}
@@ -18,7 +16,6 @@ Public Class ProgressionBarX
         DisplayForm = New Form With {.Text = My.Application.Info.ProductName, .Width = 440, .Height = 160, .FormBorderStyle = FormBorderStyle.FixedToolWindow,
                                      .StartPosition = FormStartPosition.CenterScreen, .TopMost = True, .Owner = owner, .ShowInTaskbar = False}
         DisplayForm.Controls.AddRange({lbMessage, pbProgress, Label1, lbTime, cmdCancel})
-        AddHandler cmdCancel.Click, Sub() _Cancelled = True
     End Sub
 
     Public Property DisableCancel As Boolean
