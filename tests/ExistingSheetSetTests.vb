@@ -135,4 +135,19 @@ Public Class ExistingSheetSetTests
         Assert.Contains("Existing drawing file is overwritten: A-101 Ground Floor Plan.dwg", output)
         Assert.Contains("TitleBlock A3", IO.File.ReadAllText(DrawingFile(sample, "A-101 Ground Floor Plan")))
     End Sub
+
+    <Fact>
+    Public Sub OverwriteQuestionShowsEveryButtonInsideTheFormAndClearOfTheText()
+        Using form As New frmMessages
+            form.YesNoToAllMode("Drawing exists: /p/Sheets\A-101.dwg" & vbCrLf & "Do you want to overwrite it?")
+            form.Show()
+            Windows.Forms.Application.DoEvents()
+            Dim buttons = AllControls(form).OfType(Of Button)().Where(Function(b) b.Visible).ToList()
+            Assert.Equal(5, buttons.Count)
+            For Each button In buttons
+                Assert.True(form.ClientRectangle.Contains(button.Bounds), button.Text & " lies outside the form")
+                Assert.False(button.Bounds.IntersectsWith(form.txText.Bounds), button.Text & " lies under the text")
+            Next
+        End Using
+    End Sub
 End Class

@@ -24,9 +24,13 @@ Public Class frmMessages
         txText.ScrollBars = ScrollBars.None
 
         ' The form grows by the text's overflow so the message shows in full without scroll bars.
+        ' It narrows no further than the buttons allow: the leftmost one stops at the text's margin.
         Dim s As Size = txText.GetPreferredSize(txText.Size)
         Height += s.Height - txText.Size.Height
-        Width += s.Width - txText.Size.Width
+        Width += Math.Max(s.Width - txText.Size.Width, txText.Left - cmdYesToAll.Left)
+        ' Set, not only anchored: Mono gives a multiline text box back its last set height when
+        ' the window is made, and the text would then cover the buttons.
+        txText.Height = txText.Height
         Me.Text = My.Application.Info.ProductName
 
         FormBorderStyle = FormBorderStyle.FixedToolWindow
