@@ -114,9 +114,9 @@ Public Class BrimeBexTests
     End Sub
 
     <Theory>
-    <InlineData(True, "False", 0, 125)>
-    <InlineData(False, "False", 0, 2.5)>
-    <InlineData(True, "True", 0, 5)>
+    <InlineData(True, "False", 0, 5)>
+    <InlineData(True, "True", 0, 125)>
+    <InlineData(False, "True", 0, 2.5)>
     <InlineData(True, "False", 3.5, 3.5)>
     Public Sub CurrentDimTextSizeFollowsSpaceAnnotationAndFixedHeight(modelSpace As Boolean, annotative As String, fixedHeight As Double, expected As Double)
         Dim file = Path.Combine(NewFolder(), "dims.dwg")

@@ -67,10 +67,11 @@ Public Class Commands
         End If
         ' Start the process
         Try
-            Dim proc As Process = Process.Start(psi)
-            ' Waits at most 60000 ms. The output file is read afterwards whether or not the
-            ' console has exited.
-            proc.WaitForExit(60000) 'Wait for 60 seconds
+            Using proc As Process = Process.Start(psi)
+                ' Waits at most 60000 ms. The output file is read afterwards whether or not the
+                ' console has exited.
+                proc.WaitForExit(60000) 'Wait for 60 seconds
+            End Using
 
             ' Read the output file contains a json array
             If IO.File.Exists(outputPath) Then

@@ -300,7 +300,7 @@ Public Class AcadDrawing
             If dimrec.Annotative = AnnotativeStates.False Then modelOrPapsp = 1
         End If
         Try
-            If dimrec.Annotative = AnnotativeStates.False Then
+            If dimrec.Annotative = AnnotativeStates.True Then
                 If Database.Tilemode Then
                     ' The annotation scale is inverted. For example, a 1:50 scale has Scale 0.02,
                     ' which gives a factor of 50.
