@@ -21,14 +21,18 @@ Public Class SheetSetMergerTests
         Dim folder = NewFolder()
         Dim target = WriteDst(folder, "Target",
             $"<AcSmCustomPropertyBag ID=""bag"">{CustomProperty("Client", "ACME")}</AcSmCustomPropertyBag>" &
-            $"<AcSmSubset ID=""plans"">{Props("Name", "Plans")}{Sheet("s1", "A-1", "Ground")}</AcSmSubset>")
+            $"<AcSmSubset ID=""plans"">{Props("Name", "Plans")}{Sheet("s1", "A-1", "Ground")}</AcSmSubset>" &
+            $"<AcSmResources ID=""res""><AcSmFileReference ID=""views"">{Props("FileName", "Views", "Relative", "1")}</AcSmFileReference></AcSmResources>")
         Dim source = WriteDst(folder, "Source",
             $"<AcSmCustomPropertyBag ID=""bag2"">{CustomProperty("Client", "Other")}{CustomProperty("Phase", "Design")}</AcSmCustomPropertyBag>" &
             $"<AcSmSubset ID=""plans2"">{Props("Name", "PLANS")}{Sheet("t1", "A-1", "Ground")}{Sheet("t2", "A-1", "Upper")}" &
-            Sheet("s1", "A-2", "First", $"<AcDbObjectReference ID=""r1"">{Props("ReferencedObject", "s1")}</AcDbObjectReference>") & "</AcSmSubset>")
+            Sheet("s1", "A-2", "First", $"<AcDbObjectReference ID=""r1"">{Props("ReferencedObject", "s1")}</AcDbObjectReference>") &
+            Sheet("t3", "A-3", "Roof", $"<AcDbObjectReference ID=""r2"">{Props("ReferencedObject", "")}</AcDbObjectReference>") & "</AcSmSubset>" &
+            $"<AcSmResources ID=""res2""><AcSmFileReference ID=""views2"">{Props("FileName", "Views")}</AcSmFileReference></AcSmResources>")
 
         Dim log = ""
         Assert.True(SheetSetMerger.MergeFiles(target, {source}, log), log)
+        Assert.DoesNotContain("Error", log)
 
         Dim merged = LoadXml(target).SelectSingleNode("/AcSmDatabase/AcSmSheetSet")
         Assert.Equal({"ACME", "Design"}, From v As XmlNode In merged.SelectNodes("AcSmCustomPropertyBag/AcSmCustomPropertyValue/AcSmProp") Select v.InnerText)
@@ -38,6 +42,8 @@ Public Class SheetSetMergerTests
         Dim renamed = sheets(2).Attributes("ID").Value
         Assert.StartsWith("g", renamed)
         Assert.Equal(renamed, sheets(2).SelectSingleNode("AcDbObjectReference/AcSmProp").InnerText)
+        Assert.Equal("", sheets(3).SelectSingleNode("AcDbObjectReference/AcSmProp").InnerText)
+        Assert.Equal(2, merged.SelectNodes("AcSmResources/AcSmFileReference").Count)
         Assert.True(IO.File.Exists(target & ".bak"))
         Assert.Equal({"Source.dst", "Target.dst", "Target.dst.bak"}, Directory.GetFiles(folder).Select(AddressOf Path.GetFileName).OrderBy(Function(n) n))
     End Sub

@@ -46,11 +46,48 @@ Public Class SheetSetTests
     <Fact>
     Public Sub PathErrorStopsTheRunBeforeAnythingIsWritten()
         Dim sample As New SheetSetSample
-        sample.Edit(Sub(tabs) tabs("Sheet Set Properties").Cells("B11").Value = "Missing.dwt")
+        sample.Edit(Sub(tabs)
+                        tabs("Sheet Set Properties").Cells("B11").Value = "Missing.dwt"
+                        tabs("Sheet Set Properties").Cells("B4").Value = "Sample.xlsx\Sets"
+                        tabs("Sheet Set Properties").Cells("B10").Value = "Sample.xlsx\Sheets"
+                    End Sub)
         Dim output = sample.Run("-PELREDEXSheetSetCreator")
         Assert.Contains("Sheet Creation Template doesn't exist", output)
+        Assert.Contains("DST folder could not be created", output)
+        Assert.Contains("Sheet Storage Location could not be created", output)
         Assert.False(IO.File.Exists(sample.Dst))
         Assert.Empty(sample.Drawings())
+    End Sub
+
+    <Fact>
+    Public Sub MissingTabStopsTheRunWithItsName()
+        Dim sample As New SheetSetSample
+        sample.Edit(Sub(tabs) tabs.Delete("Sheet Custom Properties"))
+        Assert.Contains("""Sheet Custom Properties"" tab not found", sample.Run("-PELREDEXSheetSetCreator"))
+        Assert.False(IO.File.Exists(sample.Dst))
+    End Sub
+
+    <Fact>
+    Public Sub WorkbookWithoutXrefsTabAndWithOnlyNumberTitleAndFileColumnsCreatesItsSheets()
+        Dim sample As New SheetSetSample
+        sample.Edit(Sub(tabs)
+                        tabs.Delete("Xrefs")
+                        tabs("Sheets").DeleteColumn(6, 11)
+                        tabs("Sheets").DeleteColumn(1, 2)
+                    End Sub)
+        Assert.Contains("Sheet Set Creation Done.", sample.Run("-PELREDEXSheetSetCreator"))
+        Assert.Equal(6, LoadXml(sample.Dst).SelectNodes("//AcSmSheet").Count)
+        Assert.Equal(6, sample.Drawings().Length)
+    End Sub
+
+    <Fact>
+    Public Sub SheetTemplateThatIsNoDrawingFailsTheRunAndSaysWhy()
+        Dim sample As New SheetSetSample
+        IO.File.WriteAllText(Path.Combine(sample.Folder, "Broken.dwt"), "not a drawing")
+        sample.Edit(Sub(tabs) tabs("Sheets").Cells("K7").Value = "Broken.dwt")
+        Dim output = sample.Run("-PELREDEXSheetSetCreator")
+        Assert.Contains("Failed to create sheetset", output)
+        Assert.Contains("Can't read drawing file: ", output)
     End Sub
 
     <Fact>

@@ -459,7 +459,7 @@ Friend Class SheetSetMerger
 
         Try
             sID = GetOrSetId(xmlNode)
-            If mvarIDList.Contains(sID) Then
+            If sID <> "" AndAlso mvarIDList.Contains(sID) Then
                 'Change child ID
                 sNewID = "g" & Guid.NewGuid.ToString
 
@@ -541,7 +541,8 @@ Friend Class SheetSetMerger
             Case "AcSmCustomPropertyValue"
                 Return node2.Attributes("propname").Value = node1.Attributes("propname").Value
             Case "AcSmFileReference", "AcSmAcDbBlockRecordReference"
-                ' Properties are compared by position. Extra properties on node2 are not checked.
+                ' Properties are compared by position. Extra properties on node2 are not checked, and
+                ' a property that node2 lacks makes the nodes differ.
                 Dim CheckCount As Integer = -1
                 Dim Propitem1 As XmlNodeList = node1.SelectNodes("AcSmProp")
                 Dim Propitem2 As XmlNodeList = node2.SelectNodes("AcSmProp")
@@ -549,7 +550,7 @@ Friend Class SheetSetMerger
                 For Each node1Temp As XmlNode In Propitem1
                     CheckCount += 1
                     node2Temp = Propitem2(CheckCount)
-                    If node1Temp.InnerText <> node2Temp.InnerText Then
+                    If node2Temp Is Nothing OrElse node1Temp.InnerText <> node2Temp.InnerText Then
                         Return False
                     End If
                 Next

@@ -110,29 +110,27 @@ Public Class SSCreator
     ''' </summary>
     Public Shared Function ListLayoutsInDWG(dwgpath As String) As List(Of String)
         Dim res As New List(Of String)
-        Dim db As New Database(False, True)
+        Using db As New Database(False, True)
+            Try
+                db.ReadDwgFile(dwgpath, FileOpenMode.OpenForReadAndAllShare, False, "")
+            Catch ex As System.Exception
+                Throw New System.Exception("Can't read drawing file: " & dwgpath & vbCrLf & ex.Message)
+            End Try
+            ' Loads everything and releases the file before it is read.
+            db.CloseInput(True)
 
-        Try
-            db.ReadDwgFile(dwgpath, FileOpenMode.OpenForReadAndAllShare, False, "")
-        Catch ex As System.Exception
-            Throw New System.Exception("Can't read drawing file: " & dwgpath & vbCrLf & ex.Message)
-        End Try
-        ' Loads everything and releases the file before it is read.
-        db.CloseInput(True)
-
-        Using trans As Transaction = db.TransactionManager.StartTransaction
-            Dim layoutdicid As ObjectId = db.LayoutDictionaryId
-            Dim layoutdic As DBDictionary = trans.GetObject(layoutdicid, OpenMode.ForRead)
-            For Each entry As DBDictionaryEntry In layoutdic
-                Dim dicid2 As ObjectId = entry.Value
-                Dim layout1 As Layout = trans.GetObject(dicid2, OpenMode.ForRead)
-                ' The "Model" comparison is case-sensitive.
-                If layout1.LayoutName.Equals("Model") Then Continue For
-                res.Add(layout1.LayoutName.ToUpper)
-            Next
+            Using trans As Transaction = db.TransactionManager.StartTransaction
+                Dim layoutdicid As ObjectId = db.LayoutDictionaryId
+                Dim layoutdic As DBDictionary = trans.GetObject(layoutdicid, OpenMode.ForRead)
+                For Each entry As DBDictionaryEntry In layoutdic
+                    Dim dicid2 As ObjectId = entry.Value
+                    Dim layout1 As Layout = trans.GetObject(dicid2, OpenMode.ForRead)
+                    ' The "Model" comparison is case-sensitive.
+                    If layout1.LayoutName.Equals("Model") Then Continue For
+                    res.Add(layout1.LayoutName.ToUpper)
+                Next
+            End Using
         End Using
-
-        db.Dispose()
 
         Return res
     End Function
@@ -462,8 +460,8 @@ Public Class SSCreator
                     "=",   ' equals
                     "`"    ' back apostrophe (grave accent)
                 }
-        Dim xrefList As List(Of Xref)
-        Dim xrefPatch As Dictionary(Of String, String)
+        Dim xrefList As New List(Of Xref)
+        Dim xrefPatch As New Dictionary(Of String, String)
 
         Private scTemplate As String = ""
         Private scTemplateLayout As String = ""
@@ -571,9 +569,8 @@ Public Class SSCreator
 
                 Dim errmessage As String = ""
                 Dim errMessage2 As String = ""
-                ' readExcelFile reports missing tabs only in errMessage2, which is shown only if a
-                ' path error also occurs below. Reader exceptions surface here as "Read Excel file
-                ' error".
+                ' readExcelFile reports missing tabs in errMessage2, which stops the run below with
+                ' the path errors. Reader exceptions surface here as "Read Excel file error".
                 Try
                     'Open excel file
                     readExcelFile(xlsFileName, errMessage2)
@@ -600,7 +597,7 @@ Public Class SSCreator
                     If SSCreator.bypass OrElse MsgBox("Do you want to create the DST folder?" & vbNewLine & ssDirstr, MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         Try
                             Directory.CreateDirectory(ssDirstr)
-                        Catch ex As AcadException
+                        Catch ex As System.Exception
                             errmessage &= vbNewLine & "DST folder could not be created"
                         End Try
                     Else
@@ -619,7 +616,7 @@ Public Class SSCreator
                         If SSCreator.bypass OrElse MsgBox("Do you want to create the Sheet Storage Location?" & vbNewLine & newSSLocations, MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                             Try
                                 Directory.CreateDirectory(newSSLocations)
-                            Catch ex As AcadException
+                            Catch ex As System.Exception
                                 errmessage &= vbNewLine & "Sheet Storage Location could not be created"
                             End Try
                         Else
@@ -654,9 +651,9 @@ Public Class SSCreator
                     Next
                 End If
 
-                ' All path errors are collected and reported together. Any one of them stops the
-                ' run before a file is written.
-                If errmessage <> "" Then
+                ' All path errors and missing tabs are collected and reported together. Any one of
+                ' them stops the run before a file is written.
+                If errmessage <> "" OrElse errMessage2 <> "" Then
                     If errMessage2 <> "" Then
                         errmessage = errMessage2 & vbNewLine & "-------------------------" & vbNewLine & errmessage
                     End If
@@ -846,8 +843,8 @@ Public Class SSCreator
                 If Not CheckForInvalidChar() Then GoTo Done
 
                 ' AddSheets returns False only when the overwrite dialog is cancelled. It has
-                ' already closed the progress bar.
-                If Not AddSheets(ub0, shewNum, sub1, newDwgPaths, cfgExist, cfgVeryified) Then Exit Sub
+                ' already closed the progress bar; Done shows the messages collected so far.
+                If Not AddSheets(ub0, shewNum, sub1, newDwgPaths, cfgExist, cfgVeryified) Then GoTo Done
 
                 'Add xrefs to layout
                 AddXrefsToLayoutsFromOtherNODxrecXML()
@@ -940,7 +937,7 @@ Public Class SSCreator
                         MessageBoxShow(ex.Message)
                     End Try
                     If File.Exists(delSheetX) Then
-                        MessageBoxShow("Can't delete temp sheet set file: " & ssXFilePath)
+                        MessageBoxShow("Can't delete temp sheet set file: " & delSheetX)
                     End If
                 End If
 
@@ -954,7 +951,7 @@ Public Class SSCreator
                 ' slashes because backslash is the escape character in AutoLISP strings.
                 Core.Application.DocumentManager.MdiActiveDocument.SendStringToExecute("(progn(Command ""-OPENSHEETSET"" """ & dstOverwrite.Replace("\", "/") & """)(princ))" & vbCr, True, False, False)
 
-            Catch ex As AcadException
+            Catch ex As System.Exception
                 If SSCreator.bypass Then
                     ed1.WriteMessage("Failed to create sheetset" & vbCrLf & ex.Message & vbCrLf)
                 Else
@@ -998,7 +995,7 @@ Done:
                 Dim sheetTitlex = "" 'Sheet Title
                 Dim fileNamex = "" 'File Name
 
-                custPropSheet = New String(si_sheets.GetUpperBound(1) - 10 + 1, 1) {}
+                custPropSheet = New String(si_sheets.GetUpperBound(1), 1) {}
                 For j = si_sheets.GetLowerBound(1) To si_sheets.GetUpperBound(1)
                     Select Case si_sheets(0, j).Trim.ToUpper
                         Case "SHEET NUMBER"
@@ -1040,8 +1037,8 @@ Done:
             Dim flagCustProperties As Boolean
             Dim flagCustSheetProperties As Boolean
             Dim fich As New FileInfo(file1)
-            Using fs2 As FileStream = fich.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                Dim xlWb As ExcelWorkbook = (New ExcelPackage(fs2)).Workbook
+            Using fs2 As FileStream = fich.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite), xlPackage As New ExcelPackage(fs2)
+                Dim xlWb As ExcelWorkbook = xlPackage.Workbook
                 Dim namesheet As String = ""
                 Try
                     'Browse worksheets
@@ -1322,9 +1319,8 @@ Done:
                 si_revisiondate = ""
                 si_purpose = ""
                 si_category = ""
-                ' Slots for unrecognized columns are the column count minus 9. For example, 15
-                ' columns give 5 slots, so custom property columns must not outnumber that.
-                custPropSheet = New String(si_sheets.GetUpperBound(1) - 10 + 1, 1) {}
+                ' One slot for each column, since any column may hold a custom property.
+                custPropSheet = New String(si_sheets.GetUpperBound(1), 1) {}
 
                 For j = si_sheets.GetLowerBound(1) To si_sheets.GetUpperBound(1)
                     Dim item1 As String = si_sheets(0, j).Trim.ToUpper
@@ -1623,7 +1619,7 @@ NextSheet:
                                 ' original version.
                                 newDB.SaveAs(newDB.Filename, Math.Max(newDB.OriginalFileVersion, newDB.GetSupportedSaveVersions.Last))
                             Catch ex As System.Exception
-                                MessageBox.Show("Error Copy Layout: " & ex.Message)
+                                MessageBoxShow("Error Copy Layout: " & ex.Message)
                             Finally
                                 Try
                                     If otherDB IsNot Nothing Then otherDB.Dispose()
@@ -1804,6 +1800,7 @@ NextSheet:
                         idr12 = tb1.Add(rc2)
                         trans.AddNewlyCreatedDBObject(rc2, True)
                     Catch ex As System.Exception
+                        MessageBoxShow("Invalid Xref layer: " & xrefItem.layer & " >>> " & ex.Message) : Exit Sub
                     End Try
                 End If
                 blkref1.LayerId = idr12
@@ -1948,7 +1945,7 @@ NextSheet:
                 lastFoundDir = Path.Combine(lastFoundDir, dirname)
                 Try
                     Directory.CreateDirectory(lastFoundDir)
-                Catch ex As AcadException
+                Catch ex As System.Exception
                     Exit Sub
                 End Try
             Next

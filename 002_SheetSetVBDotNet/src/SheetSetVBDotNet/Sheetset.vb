@@ -142,7 +142,8 @@ Partial Public Class Sheetset
             Dim acDocu As Autodesk.AutoCAD.ApplicationServices.Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim ed As Autodesk.AutoCAD.EditorInput.Editor = acDocu.Editor
             ed.WriteMessage(System.Environment.NewLine & "Can not create subset.")
-            ' Any failure returns Nothing, and the reason goes only to the editor command line.
+            sub_errMsg = "Can not create subset: " & Subset & vbCrLf & "Error: " & ex.Message
+            ' Any failure returns Nothing, and the reason goes to sub_errMsg for the caller.
             parentSubset = Nothing
         End Try
 
