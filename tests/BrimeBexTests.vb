@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 
 Public Class BrimeBexTests
     Private ReadOnly sample As String = Path.Combine(Samples, "Sample.dwg")
-    Private ReadOnly outputJson As String = Path.Combine(Root, "001_BrimeBex/src/bin/Debug/net48/output.json")
+    Private ReadOnly outputJson As String = Path.Combine(Root, "BrimeBex/src/bin/Debug/net48/output.json")
 
     Private Function RunBrimeBex(ParamArray lines As String()) As String
         If IO.File.Exists(outputJson) Then IO.File.Delete(outputJson)

@@ -53,8 +53,8 @@ Public Module Support
     Public Function NetLoad(plugin As String) As String
         Return "NETLOAD " & Path.Combine(Root, plugin)
     End Function
-    Public ReadOnly BrimeBexDll As String = "001_BrimeBex/src/bin/Debug/net48/BrimeBex.dll"
-    Public ReadOnly AppDll As String = "002_SheetSetVBDotNet/src/bin/Debug/net48/App.dll"
+    Public ReadOnly BrimeBexDll As String = "BrimeBex/src/bin/Debug/net48/BrimeBex.dll"
+    Public ReadOnly AppDll As String = "SheetSetVBDotNet/src/bin/Debug/net48/App.dll"
 
     ''' <summary>
     ''' Runs a command in this process as the host does: on an active document, with the answers as
