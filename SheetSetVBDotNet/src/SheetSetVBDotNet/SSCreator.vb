@@ -65,7 +65,7 @@ Public Class SSCreator
     ''' Returns "" when s contains any invalid file-name character anywhere, otherwise s unchanged.
     ''' Callers test for "".
     ''' </summary>
-    Private Shared Function EndsWithInvalidChars(s As String) As String
+    Private Shared Function ValidFileNameOrEmpty(s As String) As String
         Dim invalidChars() As Char = IO.Path.GetInvalidFileNameChars()
         For Each invalidChar As Char In invalidChars
             If s.Contains(invalidChar) Then
@@ -431,7 +431,7 @@ Public Class SSCreator
         Dim ssDirstr As String = ""
         Dim subSetStructure As Boolean = False
         Dim pageSetupOvr As String = ""
-        Dim Project As String = ""
+        Dim PNumber As String = ""
         Dim PName As String = ""
         Dim PPhase As String = ""
         Dim PMilestone As String = ""
@@ -445,7 +445,7 @@ Public Class SSCreator
         Dim lbtemplate As String = ""
         Dim lbblockname As String = ""
         Dim viewLocationtemp As String() = New String() {}
-        Dim xrefs As String(,) = Nothing
+        Dim calloutBlocks As String(,) = Nothing
         Dim ForbiddenChar As New List(Of String) From {
                     """",  ' double quote
                     "\",   ' backslash
@@ -461,7 +461,7 @@ Public Class SSCreator
                     "`"    ' back apostrophe (grave accent)
                 }
         Dim xrefList As New List(Of Xref)
-        Dim xrefPatch As New Dictionary(Of String, String)
+        Dim xrefGroupsByDrawing As New Dictionary(Of String, String)
 
         Private scTemplate As String = ""
         Private scTemplateLayout As String = ""
@@ -584,7 +584,7 @@ Public Class SSCreator
                     errmessage &= vbNewLine & "Sheet Set Name missing"
                 Else
                     ' Rejects a name containing any character that is invalid in a file name.
-                    If SSCreator.EndsWithInvalidChars(sheetSetTitle) = "" Then
+                    If SSCreator.ValidFileNameOrEmpty(sheetSetTitle) = "" Then
                         errmessage &= vbNewLine & "Sheet Set Name not valid"
                     End If
                 End If
@@ -640,12 +640,12 @@ Public Class SSCreator
                     End If
                 Next
 
-                If xrefs IsNot Nothing Then
-                    For x = xrefs.GetLowerBound(0) To xrefs.GetUpperBound(0)
-                        Dim fl3 = xrefs(x, 0)
-                        If fl3 <> "" Then
-                            If Not File.Exists(fl3) Then
-                                errmessage &= vbNewLine & "Callout Block DWG Path does not exist: " & fl3
+                If calloutBlocks IsNot Nothing Then
+                    For x = calloutBlocks.GetLowerBound(0) To calloutBlocks.GetUpperBound(0)
+                        Dim calloutPath = calloutBlocks(x, 0)
+                        If calloutPath <> "" Then
+                            If Not File.Exists(calloutPath) Then
+                                errmessage &= vbNewLine & "Callout Block DWG Path does not exist: " & calloutPath
                             End If
                         End If
                     Next
@@ -787,7 +787,7 @@ Public Class SSCreator
                 End If
 
 
-                currentSheetSet.CreateSheetSet(sheetSetTitle, ssDirstr, PSheetSetDesc, PMilestone, PName, Project, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, CStr(defaultPlotLocation))
+                currentSheetSet.CreateSheetSet(sheetSetTitle, ssDirstr, PSheetSetDesc, PMilestone, PName, PNumber, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, CStr(defaultPlotLocation))
                 ' If creation at the folder fails, it is retried at the first free numbered name,
                 ' starting at 1 (title1.dst, title2.dst, ...). That file is copied back onto
                 ' ssXFilePath near the end of the run.
@@ -798,7 +798,7 @@ Public Class SSCreator
                         adddnum += 1
                         newFilePath = ssDirstr & "\" & sheetSetTitle & adddnum.ToString & ".dst"
                     Loop While File.Exists(newFilePath)
-                    currentSheetSet.CreateSheetSet(sheetSetTitle, newFilePath, PSheetSetDesc, PMilestone, PName, Project, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, CStr(defaultPlotLocation))
+                    currentSheetSet.CreateSheetSet(sheetSetTitle, newFilePath, PSheetSetDesc, PMilestone, PName, PNumber, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, CStr(defaultPlotLocation))
                     If currentSheetSet.GetSheetSet Is Nothing Then
                         If SSCreator.bypass Then
                             ed1.WriteMessage(vbCrLf & "Cannot create sheetset ... Exiting!!" & vbCrLf)
@@ -830,7 +830,7 @@ Public Class SSCreator
 
 
                 Dim sub1 As ACSMCOMPONENTS25Lib.IAcSmSubset = Nothing
-                Dim newDwgPaths As New List(Of String)
+                Dim checkedTemplateLayouts As New List(Of String)
                 Dim shewNum As Integer
 
                 ' Buffering from here is released at Done and covers sheets, subsets and xrefs.
@@ -844,10 +844,10 @@ Public Class SSCreator
 
                 ' AddSheets returns False only when the overwrite dialog is cancelled. It has
                 ' already closed the progress bar; Done shows the messages collected so far.
-                If Not AddSheets(ub0, shewNum, sub1, newDwgPaths, cfgExist, cfgVeryified) Then GoTo Done
+                If Not AddSheets(ub0, shewNum, sub1, checkedTemplateLayouts, cfgExist, cfgVeryified) Then GoTo Done
 
                 'Add xrefs to layout
-                AddXrefsToLayoutsFromOtherNODxrecXML()
+                InsertXrefsInDrawings()
 
                 'Add sheetset custom settings Global Custom Properties
                 SetProgressW(90, "Add properties ...")
@@ -886,11 +886,11 @@ Public Class SSCreator
                 End If
 
                 'Add Callout Blocks
-                If xrefs IsNot Nothing Then
-                    For x = xrefs.GetLowerBound(0) To xrefs.GetUpperBound(0)
-                        Dim fl3 = xrefs(x, 0)
-                        Dim cname = xrefs(x, 1)
-                        If fl3 <> "" Then currentSheetSet.AddCalloutBlock(cname, fl3)
+                If calloutBlocks IsNot Nothing Then
+                    For x = calloutBlocks.GetLowerBound(0) To calloutBlocks.GetUpperBound(0)
+                        Dim calloutPath = calloutBlocks(x, 0)
+                        Dim calloutName = calloutBlocks(x, 1)
+                        If calloutPath <> "" Then currentSheetSet.AddCalloutBlock(calloutName, calloutPath)
                     Next
                 End If
 
@@ -1039,7 +1039,7 @@ Done:
             Dim fich As New FileInfo(file1)
             Using fs2 As FileStream = fich.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite), xlPackage As New ExcelPackage(fs2)
                 Dim xlWb As ExcelWorkbook = xlPackage.Workbook
-                Dim namesheet As String = ""
+                Dim entryPath As String = ""
                 Try
                     'Browse worksheets
                     For Each wSh2 As ExcelWorksheet In xlWb.Worksheets
@@ -1074,7 +1074,7 @@ Done:
                                             pageSetupOvr = settings2(i, 1).Trim
 
                                         Case "project number"
-                                            Project = settings2(i, 1).Trim
+                                            PNumber = settings2(i, 1).Trim
 
                                         Case "project name"
                                             PName = settings2(i, 1).Trim
@@ -1167,21 +1167,21 @@ Done:
                                 ' resolved against the spreadsheet folder.
                                 ReDim viewLocationtemp(viewLocation.GetUpperBound(0) - 1)
                                 For i = viewLocation.GetLowerBound(0) + 1 To viewLocation.GetUpperBound(0)
-                                    namesheet = viewLocation(i, 0)
-                                    AddFullNameToPath(namesheet)
-                                    viewLocationtemp(i - 1) = namesheet
+                                    entryPath = viewLocation(i, 0)
+                                    AddFullNameToPath(entryPath)
+                                    viewLocationtemp(i - 1) = entryPath
                                 Next
 
                             Case "callout blocks"
                                 Dim callout_blocks = readSheet(wSh2, False)
                                 ' The first two rows are headers. Column A holds the drawing path
                                 ' and column B the block name.
-                                ReDim xrefs(callout_blocks.GetUpperBound(0) - 2, 1)
+                                ReDim calloutBlocks(callout_blocks.GetUpperBound(0) - 2, 1)
                                 For i = callout_blocks.GetLowerBound(0) + 2 To callout_blocks.GetUpperBound(0)
-                                    namesheet = callout_blocks(i, 0)
-                                    AddFullNameToPath(namesheet)
-                                    xrefs(i - 2, 0) = namesheet
-                                    xrefs(i - 2, 1) = callout_blocks(i, 1)
+                                    entryPath = callout_blocks(i, 0)
+                                    AddFullNameToPath(entryPath)
+                                    calloutBlocks(i - 2, 0) = entryPath
+                                    calloutBlocks(i - 2, 1) = callout_blocks(i, 1)
                                 Next
 
                             Case "xrefs"
@@ -1226,7 +1226,7 @@ Done:
             Dim indexPath, indexFile, indexLayer, indexX, indexY, indexTags, indexRelPath As Integer
 
             xrefList = New List(Of Xref)
-            xrefPatch = New Dictionary(Of String, String)
+            xrefGroupsByDrawing = New Dictionary(Of String, String)
 
             Dim autoCadLayer As String = CStr(Core.Application.GetSystemVariable("XREFLAYER"))
             ' "." is treated as no layer, so the xref keeps no explicit layer.
@@ -1298,7 +1298,7 @@ Done:
         ''' create the subset, derive the drawing name, handle an existing drawing, create the
         ''' sheet, and add its custom properties. Row 0 holds the headers.
         ''' </summary>
-        Private Function AddSheets(ByRef fLinesCount As Integer, ByRef idx4 As Integer, ByRef sub4 As ACSMCOMPONENTS25Lib.IAcSmSubset, newDwgPaths As List(Of String), cfgExist As Boolean, cfgVeryified As Boolean) As Boolean
+        Private Function AddSheets(ByRef fLinesCount As Integer, ByRef idx4 As Integer, ByRef sub4 As ACSMCOMPONENTS25Lib.IAcSmSubset, checkedTemplateLayouts As List(Of String), cfgExist As Boolean, cfgVeryified As Boolean) As Boolean
             Dim fl As Integer
             Dim subsetLocation As String
 
@@ -1423,7 +1423,7 @@ Done:
                         fLinesCount -= 1
 
                         If sub4 IsNot Nothing Then
-                            AddCustomSheetProperties(sub4, sheetTemplate, sheetTemplateLayout, newDwgPaths)
+                            SetDefaultTemplateLayout(sub4, sheetTemplate, sheetTemplateLayout, checkedTemplateLayouts)
                         End If
 
                     Else
@@ -1504,15 +1504,15 @@ CreateSheet:
                         SetProgressW(15 + CInt(75 * idx4 / fLinesCount), "Create sheets and subsets: " & vbCrLf & sheetNum & " - " & sheetTitle)
 
                         'Add Sheet----------------------------------------------------------
-                        AddCustomSheetProperties(sub4, sheetTemplate, sheetTemplateLayout, newDwgPaths)
+                        SetDefaultTemplateLayout(sub4, sheetTemplate, sheetTemplateLayout, checkedTemplateLayouts)
                         Dim newSheet1 As ACSMCOMPONENTS25Lib.IAcSmComponent = AddSheet1(sub4, ssSheetsLocation)
 
                         ' With no subset, the call above set the sheet set's own default template
                         ' to this row's template. This restores the spreadsheet's Sheet Creation
                         ' Template, so later rows without a template use it again. Passing Nothing
-                        ' for newDwgPaths skips the layout existence check.
+                        ' for checkedTemplateLayouts skips the layout existence check.
                         If sub4 Is Nothing AndAlso sheetTemplate <> "" Then
-                            AddCustomSheetProperties(Nothing, scTemplate, scTemplateLayout, Nothing)
+                            SetDefaultTemplateLayout(Nothing, scTemplate, scTemplateLayout, Nothing)
                         End If
 
                         'Add Custom Sheet Properties
@@ -1642,11 +1642,11 @@ NextSheet:
                     ' The key is lowercased so that sheets placed in the same drawing merge their
                     ' groups regardless of case. Example: groups "A" then "B" become "A,B".
                     newDwgPath = newDwgPath.ToLower
-                    If xrefPatch.ContainsKey(newDwgPath) Then
-                        Dim existing1 = xrefPatch(newDwgPath)
+                    If xrefGroupsByDrawing.ContainsKey(newDwgPath) Then
+                        Dim existing1 = xrefGroupsByDrawing(newDwgPath)
                         sheetGroup = existing1 & "," & sheetGroup
                     End If
-                    xrefPatch(newDwgPath) = sheetGroup
+                    xrefGroupsByDrawing(newDwgPath) = sheetGroup
                 End If
             End If
             Return sheet1
@@ -1655,13 +1655,13 @@ NextSheet:
         ''' Each drawing is opened once for all of its groups. A failure is reported and the loop
         ''' moves on to the next drawing.
         ''' </summary>
-        Private Sub AddXrefsToLayoutsFromOtherNODxrecXML()
+        Private Sub InsertXrefsInDrawings()
             'Insert Xrefs in the appropriate layouts---------------------------------
-            If xrefPatch.Count = 0 Then Exit Sub
+            If xrefGroupsByDrawing.Count = 0 Then Exit Sub
             SetProgressW(80, "Populate Xrefs")
             Dim count1 As Integer
-            For Each sa1 In xrefPatch.Keys
-                Dim sa2 = xrefPatch(sa1)
+            For Each sa1 In xrefGroupsByDrawing.Keys
+                Dim sa2 = xrefGroupsByDrawing(sa1)
 
                 Try
                     LoadWriteDwg_InsertXrefs(sa1, sa2)
@@ -1672,22 +1672,22 @@ NextSheet:
                 count1 += 1
 
                 ' Progress covers 80 to 90. With 4 drawings, the second gives 80 + 2*10/4 = 85.
-                SetProgressW(CInt(80 + count1 * 10 / xrefPatch.Count), "Populate Xrefs done")
+                SetProgressW(CInt(80 + count1 * 10 / xrefGroupsByDrawing.Count), "Populate Xrefs done")
             Next
             SetProgressW(90, "Populate Xrefs done")
         End Sub
         ''' <summary>
-        ''' Inserts every xref from the xrefs tab that shares at least one group tag with xrefs1.
+        ''' Inserts every xref from the xrefs tab that shares at least one group tag with groupTags.
         ''' Tags are compared trimmed and case-insensitively, so "A, b" matches an xref tagged
         ''' "B,C". With no match the drawing is left untouched.
         ''' </summary>
-        Private Sub LoadWriteDwg_InsertXrefs(dwgPath1 As String, xrefs1 As String)
-            If xrefs1 = "" Then Exit Sub
+        Private Sub LoadWriteDwg_InsertXrefs(dwgPath1 As String, groupTags As String)
+            If groupTags = "" Then Exit Sub
 
             Dim xrefs As New List(Of Xref)
 
             ' RemoveEmptyEntries drops the blanks, so "A,,B" yields A and B.
-            Dim tags = xrefs1.Split(New String() {","}, System.StringSplitOptions.RemoveEmptyEntries)
+            Dim tags = groupTags.Split(New String() {","}, System.StringSplitOptions.RemoveEmptyEntries)
 
             For Each xr As Xref In xrefList
                 Dim rXtags = xr.grouptags.Split(New String() {","}, System.StringSplitOptions.RemoveEmptyEntries)
@@ -1704,7 +1704,7 @@ NextSheet:
                 If match Then xrefs.Add(xr)
             Next
             If xrefs.Count = 0 Then
-                MessageBoxShow("Xref tags """ & xrefs1 & """ not found.")
+                MessageBoxShow("Xref tags """ & groupTags & """ not found.")
                 Exit Sub
             End If
             CloseOpenDrawing(dwgPath1)
@@ -1820,36 +1820,36 @@ NextSheet:
         End Sub
         ''' <summary>
         ''' This sets the default template layout (SetDefDwtLayout) on the given subset, or on the
-        ''' sheet set when sheet is Nothing. An empty layoutFilename does nothing and keeps the
+        ''' sheet set when subset is Nothing. An empty layoutFilename does nothing and keeps the
         ''' previous default.
         ''' </summary>
-        Private Sub AddCustomSheetProperties(sheet As ACSMCOMPONENTS25Lib.IAcSmSubset, layoutFilename As String, layoutname As String, ByRef newDwgPaths As List(Of String))
+        Private Sub SetDefaultTemplateLayout(subset As ACSMCOMPONENTS25Lib.IAcSmSubset, layoutFilename As String, layoutname As String, ByRef checkedTemplateLayouts As List(Of String))
             If Not layoutFilename = "" Then
                 AddFullNameToPath(layoutFilename)
 
-                If sheet Is Nothing Then sheet = currentSheetSet.GetSheetSet
+                If subset Is Nothing Then subset = currentSheetSet.GetSheetSet
                 Dim exists = False
 
-                ' newDwgPaths caches checked pairs as "PATH|LAYOUT" in upper case, for example
-                ' "C:\TPL\A1.DWT|LAYOUT1". A "-" prefix marks a failed pair. The cache avoids
+                ' checkedTemplateLayouts caches checked pairs as "PATH|LAYOUT" in upper case, for
+                ' example "C:\TPL\A1.DWT|LAYOUT1". A "-" prefix marks a failed pair. The cache avoids
                 ' reopening the template and repeating the error on every row. Nothing skips the
                 ' check entirely.
-                If newDwgPaths Is Nothing Then
+                If checkedTemplateLayouts Is Nothing Then
                     exists = True
-                ElseIf newDwgPaths IsNot Nothing AndAlso newDwgPaths.Contains("-" & layoutFilename.ToUpper & "|" & layoutname.ToUpper) Then
+                ElseIf checkedTemplateLayouts IsNot Nothing AndAlso checkedTemplateLayouts.Contains("-" & layoutFilename.ToUpper & "|" & layoutname.ToUpper) Then
                     exists = False
-                ElseIf newDwgPaths IsNot Nothing AndAlso newDwgPaths.Contains(layoutFilename.ToUpper & "|" & layoutname.ToUpper) Then
+                ElseIf checkedTemplateLayouts IsNot Nothing AndAlso checkedTemplateLayouts.Contains(layoutFilename.ToUpper & "|" & layoutname.ToUpper) Then
                     exists = True
                 ElseIf File.Exists(layoutFilename) Then
                     If ListLayoutsInDWG(layoutFilename).Contains(layoutname.ToUpper) Then
                         exists = True
-                        newDwgPaths.Add(layoutFilename.ToUpper & "|" & layoutname.ToUpper)
+                        checkedTemplateLayouts.Add(layoutFilename.ToUpper & "|" & layoutname.ToUpper)
                     Else
-                        newDwgPaths.Add("-" & layoutFilename.ToUpper & "|" & layoutname.ToUpper)
+                        checkedTemplateLayouts.Add("-" & layoutFilename.ToUpper & "|" & layoutname.ToUpper)
                         MessageBoxShow("Error in Sheets >> Template Layout """ & layoutname & """ does not exist in template drawing """ & layoutFilename & """")
                     End If
                 Else
-                    newDwgPaths.Add("-" & layoutFilename.ToUpper & "|" & layoutname.ToUpper)
+                    checkedTemplateLayouts.Add("-" & layoutFilename.ToUpper & "|" & layoutname.ToUpper)
                     MessageBoxShow("File does not exist: " & layoutFilename)
                 End If
 
@@ -1858,10 +1858,10 @@ NextSheet:
                     ' The sheet set database must be locked while the default layout is changed.
                     currentSheetSet.LockDatabase()
                     Dim alytDW1 As New ACSMCOMPONENTS25Lib.AcSmAcDbLayoutReference
-                    alytDW1.InitNew(sheet)
+                    alytDW1.InitNew(subset)
                     alytDW1.SetName(layoutname)
                     alytDW1.SetFileName(layoutFilename)
-                    sheet.SetDefDwtLayout(alytDW1)
+                    subset.SetDefDwtLayout(alytDW1)
                     currentSheetSet.UnlockDatabase()
                 End If
             End If
