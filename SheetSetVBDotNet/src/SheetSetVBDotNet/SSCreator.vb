@@ -221,8 +221,6 @@ Public Class SSCreator
             ' Resets any bypass left True by a scripted run that threw, so this run shows dialogs.
             bypass = False
 
-            Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
-
             Dim mod1 As New SheetSetBuilder
             mod1.RunSheetSetCreation()
         Catch ex As System.Exception
@@ -310,7 +308,6 @@ Public Class SSCreator
     ''' </summary>
     <CommandMethod("JTBWPLUGINS", "-PELREDEXSheetSetCreator", CommandFlags.Session)>
     Public Sub RunSSC_NoDialogs()
-        Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
         Try
             If IsUnsupportedVersion() Then Return
             dstOption = "O"
@@ -441,7 +438,7 @@ Public Class SSCreator
         Dim si_Settings As String(,) = Nothing
         Dim si_custpropSheet As String(,) = Nothing
         Dim si_sheets As String(,) = Nothing
-        Dim defaultPlotLocation As Object = ""
+        Dim defaultPlotLocation As String = ""
         Dim lbtemplate As String = ""
         Dim lbblockname As String = ""
         Dim viewLocationtemp As String() = New String() {}
@@ -676,7 +673,7 @@ Public Class SSCreator
                 Dim dstMergeTemp As String = Nothing
 
                 Dim ssXFilePath As String = ssDirstr & "\" & sheetSetTitle & ".dst"
-                ' An existing .dst leads to one of four outcomes (labels 1 to 4). Overwrite
+                ' An existing .dst leads to one of four outcomes. Overwrite
                 ' deletes the file and rebuilds it in place. Merge builds the new set under the
                 ' next free numbered name and later merges it into the existing file. Merge2
                 ' copies the existing file to a numbered temp file, rebuilds the original path,
@@ -689,13 +686,13 @@ Public Class SSCreator
                         ' answer, "O", or any other text falls through to overwrite.
                         SSCreator.dstOption = SSCreator.dstOption.ToLower
                         If SSCreator.dstOption.StartsWith("s") Then
-                            GoTo 4
+                            GoTo SkipDst
                         ElseIf SSCreator.dstOption = "merge2" Then
-                            GoTo 3
+                            GoTo MergeExistingIntoNew
                         ElseIf SSCreator.dstOption.StartsWith("m") Then
-                            GoTo 2
+                            GoTo MergeNewIntoExisting
                         Else
-                            GoTo 1
+                            GoTo OverwriteDst
                         End If
                     Else
                         Dim existsForm As New frmSheetSetExists
@@ -703,10 +700,10 @@ Public Class SSCreator
                         Dim res = Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(existsForm)
 
                         If res = existsForm.cmdOverwrite.DialogResult Then
-1:
+OverwriteDst:
                             dstOverwrite = ssXFilePath
                         ElseIf res = existsForm.cmdMerge.DialogResult Then
-2:
+MergeNewIntoExisting:
                             flagCreateNewSS = True
                             dstOverwrite = ssXFilePath
                             ' The counter starts at 1 and is incremented before first use, so
@@ -719,7 +716,7 @@ Public Class SSCreator
                             Loop While File.Exists(ssXFilePath)
                             sheetSetTitle &= xc.ToString
                         ElseIf res = existsForm.cmdMerge2.DialogResult Then
-3:
+MergeExistingIntoNew:
                             flagCreateNewSS = True
                             ' Unlike merge, ssXFilePath keeps the original path here. The set is
                             ' rebuilt there, and dstMergeTemp holds the copy of the old contents
@@ -732,7 +729,7 @@ Public Class SSCreator
                             Loop While File.Exists(dstMergeTemp)
                             File.Copy(ssXFilePath, dstMergeTemp)
                         Else
-4:
+SkipDst:
                             Throw New AcadException(CType(362, ErrorStatus), "Sheet set already existing. The process is cancelled by user")
                         End If
                     End If
@@ -787,7 +784,7 @@ Public Class SSCreator
                 End If
 
 
-                currentSheetSet.CreateSheetSet(sheetSetTitle, ssDirstr, PSheetSetDesc, PMilestone, PName, PNumber, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, CStr(defaultPlotLocation))
+                currentSheetSet.CreateSheetSet(sheetSetTitle, ssDirstr, PSheetSetDesc, PMilestone, PName, PNumber, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, defaultPlotLocation)
                 ' If creation at the folder fails, it is retried at the first free numbered name,
                 ' starting at 1 (title1.dst, title2.dst, ...). That file is copied back onto
                 ' ssXFilePath near the end of the run.
@@ -798,7 +795,7 @@ Public Class SSCreator
                         adddnum += 1
                         newFilePath = ssDirstr & "\" & sheetSetTitle & adddnum.ToString & ".dst"
                     Loop While File.Exists(newFilePath)
-                    currentSheetSet.CreateSheetSet(sheetSetTitle, newFilePath, PSheetSetDesc, PMilestone, PName, PNumber, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, CStr(defaultPlotLocation))
+                    currentSheetSet.CreateSheetSet(sheetSetTitle, newFilePath, PSheetSetDesc, PMilestone, PName, PNumber, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, defaultPlotLocation)
                     If currentSheetSet.GetSheetSet Is Nothing Then
                         If SSCreator.bypass Then
                             ed1.WriteMessage(vbCrLf & "Cannot create sheetset ... Exiting!!" & vbCrLf)
@@ -967,10 +964,9 @@ Done:
 
 
         ''' <summary>
-        ''' Returns a Boolean typed as Object. With exception True, backslash is allowed, as used
-        ''' for subset names.
+        ''' With exception True, backslash is allowed, as used for subset names.
         ''' </summary>
-        Private Function IsFreeOfForbiddenChars(s As String, Optional exception As Boolean = False) As Object
+        Private Function IsFreeOfForbiddenChars(s As String, Optional exception As Boolean = False) As Boolean
             For Each invalidchar In ForbiddenChar
                 Dim validchar As Boolean = False
                 If exception AndAlso invalidchar = "\" Then
@@ -1157,7 +1153,6 @@ Done:
                                 settings2 = readSheet(wSh2, True)
                                 ' The whole grid, header row included, is kept. Columns are found
                                 ' later by header text.
-                                si_sheets = New String(settings2.GetUpperBound(0), settings2.GetUpperBound(1)) {}
                                 si_sheets = settings2
                                 flagSheets = True
 
@@ -1348,7 +1343,7 @@ Done:
                             sheetLayoutName = cellValue
 
                         Case "SHEET DESCRIPTION"
-                            si_sheetDesc = CStr(GetvalueOrDefault(si_sheets(i, j)))
+                            si_sheetDesc = GetvalueOrDefault(si_sheets(i, j))
 
                         Case "SUBSET"
                             subsetName = cellValue
@@ -1364,16 +1359,16 @@ Done:
                             End If
 
                         Case "REVISION NUMBER"
-                            si_revisionnb = CStr(GetvalueOrDefault(si_sheets(i, j)))
+                            si_revisionnb = GetvalueOrDefault(si_sheets(i, j))
 
                         Case "REVISION DATE"
-                            si_revisiondate = CStr(GetvalueOrDefault(si_sheets(i, j)))
+                            si_revisiondate = GetvalueOrDefault(si_sheets(i, j))
 
                         Case "PURPOSE"
-                            si_purpose = CStr(GetvalueOrDefault(si_sheets(i, j)))
+                            si_purpose = GetvalueOrDefault(si_sheets(i, j))
 
                         Case "CATEGORY"
-                            si_category = CStr(GetvalueOrDefault(si_sheets(i, j)))
+                            si_category = GetvalueOrDefault(si_sheets(i, j))
 
                         Case Else
                             'Custom Sheet Properties
@@ -1381,7 +1376,7 @@ Done:
                                 sheetGroup = cellValue
                             Else
                                 custPropSheet(fl, 0) = si_sheets(0, j).Trim
-                                custPropSheet(fl, 1) = CStr(GetvalueOrDefault(si_sheets(i, j)))
+                                custPropSheet(fl, 1) = GetvalueOrDefault(si_sheets(i, j))
                                 fl += 1
                             End If
                     End Select
@@ -1457,7 +1452,7 @@ Done:
                         ' skipped entirely.
                         If File.Exists(newxdwgPath) Then
                             If createdDwgPaths.Contains("-" & newxdwgPath) Then GoTo NextSheet
-                            If Not createdDwgPaths.Contains(newxdwgPath) AndAlso Not createdDwgPaths.Contains(newxdwgPath) Then
+                            If Not createdDwgPaths.Contains(newxdwgPath) Then
                                 Dim overwrite2 As frmMessages.YesNoToAll
                                 ' The dialog is shown only interactively, and only until the user
                                 ' picks YesToAll or NoToAll, which then stick for the rest of the
@@ -1746,11 +1741,8 @@ NextSheet:
             Next
         End Sub
         Public Sub InsertXrefBlock(db As Database, trans As Transaction, xrefItem As Xref)
-            'Get the list of layout in xrefs
-            Dim lst1 As New List(Of BlockReference)
             Dim bk1 As BlockTableRecord = Nothing
             Dim bt1 As BlockTable = trans.GetObject(db.BlockTableId, OpenMode.ForRead)
-            Dim pa1 = Path.GetDirectoryName(db.Filename)
 
             Dim btrPS1 As BlockTableRecord = Nothing
 
@@ -1761,7 +1753,6 @@ NextSheet:
                     Try
                         If bk1.XrefStatus <> XrefStatus.NotAnXref Then
 
-                            Dim fp1 = bk1.PathName
                             ' The xref already attached under this file's name is used again.
                             If bk1.Name.Equals(Path.GetFileNameWithoutExtension(xrefItem.filepath), StringComparison.OrdinalIgnoreCase) Then btrPS1 = bk1
                         End If
@@ -1870,7 +1861,7 @@ NextSheet:
         ''' A whitespace-only value becomes the spreadsheet default. Anything else is returned
         ''' untrimmed.
         ''' </summary>
-        Private Function GetvalueOrDefault(value1 As String) As Object
+        Private Function GetvalueOrDefault(value1 As String) As String
             If value1.Trim = "" Then Return sc_defaultValue
             Return value1
         End Function
