@@ -221,8 +221,8 @@ Public Class SSCreator
             ' Resets any bypass left True by a scripted run that threw, so this run shows dialogs.
             bypass = False
 
-            Dim mod1 As New SheetSetBuilder
-            mod1.RunSheetSetCreation()
+            Dim builder As New SheetSetBuilder
+            builder.RunSheetSetCreation()
         Catch ex As System.Exception
             MessageBoxShow("Unhandled error ocurs: " & ex.Message)
         End Try
@@ -284,15 +284,15 @@ Public Class SSCreator
                 If pk.Status = PromptStatus.OK OrElse pk.Status = PromptStatus.None Then
                     bypass = True
 
-                    Dim mod1 As New SheetSetBuilder
+                    Dim builder As New SheetSetBuilder
 
                     If pk.StringResult = "Skip" Then
-                        mod1._overwriteAnswer = frmMessages.YesNoToAll.NoToAll
+                        builder._overwriteAnswer = frmMessages.YesNoToAll.NoToAll
                     Else
-                        mod1._overwriteAnswer = frmMessages.YesNoToAll.YesToAll
+                        builder._overwriteAnswer = frmMessages.YesNoToAll.YesToAll
                     End If
 
-                    mod1.RunSheetSetCreation()
+                    builder.RunSheetSetCreation()
 
                     bypass = False
                 End If
@@ -312,8 +312,8 @@ Public Class SSCreator
             If IsUnsupportedVersion() Then Return
             dstOption = "O"
             bypass = True
-            Dim mod1 As New SheetSetBuilder
-            mod1.RunSheetSetCreation()
+            Dim builder As New SheetSetBuilder
+            builder.RunSheetSetCreation()
             bypass = False
         Catch ex As System.Exception
             MessageBoxShow("Unhandled error ocurs: " & ex.Message)
@@ -709,12 +709,12 @@ MergeNewIntoExisting:
                             ' The counter starts at 1 and is incremented before first use, so
                             ' numbering begins at 2. If "Site.dst" and "Site2.dst" exist, the new
                             ' set becomes "Site3.dst" and its title becomes "Site3".
-                            Dim xc As Integer = 1
+                            Dim fileNumber As Integer = 1
                             Do
-                                xc += 1
-                                ssXFilePath = ssDirstr & "\" & sheetSetTitle & xc.ToString & ".dst"
+                                fileNumber += 1
+                                ssXFilePath = ssDirstr & "\" & sheetSetTitle & fileNumber.ToString & ".dst"
                             Loop While File.Exists(ssXFilePath)
-                            sheetSetTitle &= xc.ToString
+                            sheetSetTitle &= fileNumber.ToString
                         ElseIf res = existsForm.cmdMerge2.DialogResult Then
 MergeExistingIntoNew:
                             flagCreateNewSS = True
@@ -722,10 +722,10 @@ MergeExistingIntoNew:
                             ' rebuilt there, and dstMergeTemp holds the copy of the old contents
                             ' that gets merged back.
                             dstOverwrite = ssXFilePath
-                            Dim xc As Integer = 1
+                            Dim fileNumber As Integer = 1
                             Do
-                                xc += 1
-                                dstMergeTemp = ssDirstr & "\" & sheetSetTitle & xc.ToString & ".dst"
+                                fileNumber += 1
+                                dstMergeTemp = ssDirstr & "\" & sheetSetTitle & fileNumber.ToString & ".dst"
                             Loop While File.Exists(dstMergeTemp)
                             File.Copy(ssXFilePath, dstMergeTemp)
                         Else
@@ -736,24 +736,24 @@ SkipDst:
                 End If
 
                 'Check layout
-                Dim lays = ListLayoutsInDWG(scTemplate)
+                Dim layouts = ListLayoutsInDWG(scTemplate)
                 ' Layout names are compared in upper case. When the layout is missing, bypass mode
                 ' takes the first layout; an empty list there throws. Interactively, the prompt
                 ' repeats until the index is valid, and a negative index cancels the run.
-                If Not lays.Contains(scTemplateLayout.ToUpper) Then
+                If Not layouts.Contains(scTemplateLayout.ToUpper) Then
                     Dim idx As Integer
 
                     'Ask which layout to use
                     If SSCreator.bypass Then
                         idx = 0
-                        scTemplateLayout = lays(idx)
+                        scTemplateLayout = layouts(idx)
                     Else
                         Dim msg As String = "Layout name """ & scTemplateLayout & """ not found in """ & scTemplate & """" & vbCrLf & "Please select a layout index in the list below:"
                         Do
-                            idx = Me.PromptLayoutIndex(lays, msg)
+                            idx = Me.PromptLayoutIndex(layouts, msg)
                             If idx < 0 Then
                                 Throw New AcadException(CType(362, ErrorStatus), "Layout in Sheet Creation Template Layout does not exist.")
-                            ElseIf idx < lays.Count Then
+                            ElseIf idx < layouts.Count Then
                                 Exit Do
                             ElseIf Not msg.Contains("Invalid") Then
                                 ' "Invalid index." is added to the prompt only once, however many
@@ -761,7 +761,7 @@ SkipDst:
                                 msg = "Invalid index." & vbCrLf & msg
                             End If
                         Loop
-                        scTemplateLayout = lays(idx)
+                        scTemplateLayout = layouts(idx)
                     End If
                 End If
 
@@ -790,10 +790,10 @@ SkipDst:
                 ' ssXFilePath near the end of the run.
                 If currentSheetSet.GetSheetSet Is Nothing Then
 
-                    Dim adddnum As Integer
+                    Dim fileNumber As Integer
                     Do
-                        adddnum += 1
-                        newFilePath = ssDirstr & "\" & sheetSetTitle & adddnum.ToString & ".dst"
+                        fileNumber += 1
+                        newFilePath = ssDirstr & "\" & sheetSetTitle & fileNumber.ToString & ".dst"
                     Loop While File.Exists(newFilePath)
                     currentSheetSet.CreateSheetSet(sheetSetTitle, newFilePath, PSheetSetDesc, PMilestone, PName, PNumber, PPhase, pageSetupOvr, Path.GetFileName(scTemplate), Path.GetDirectoryName(scTemplate), scTemplateLayout, newSSLocations, defaultPlotLocation)
                     If currentSheetSet.GetSheetSet Is Nothing Then
@@ -826,7 +826,7 @@ SkipDst:
                 SetProgressW(15, "Create sheets and subsets ...")
 
 
-                Dim sub1 As ACSMCOMPONENTS25Lib.IAcSmSubset = Nothing
+                Dim subset As ACSMCOMPONENTS25Lib.IAcSmSubset = Nothing
                 Dim checkedTemplateLayouts As New List(Of String)
                 Dim shewNum As Integer
 
@@ -835,13 +835,13 @@ SkipDst:
 
                 ' This is the number of data rows (header excluded). It is passed ByRef as the
                 ' progress total, and AddSheets lowers it for rows that produce no sheet.
-                Dim ub0 As Integer = si_sheets.GetUpperBound(0)
+                Dim rowCount As Integer = si_sheets.GetUpperBound(0)
 
                 If Not CheckForInvalidChar() Then GoTo Done
 
                 ' AddSheets returns False only when the overwrite dialog is cancelled. It has
                 ' already closed the progress bar; Done shows the messages collected so far.
-                If Not AddSheets(ub0, shewNum, sub1, checkedTemplateLayouts, cfgExist, cfgVeryified) Then GoTo Done
+                If Not AddSheets(rowCount, shewNum, subset, checkedTemplateLayouts, cfgExist, cfgVeryified) Then GoTo Done
 
                 'Add xrefs to layout
                 InsertXrefsInDrawings()
@@ -1216,7 +1216,7 @@ Done:
         ''' that is not found leaves its index at 0, so column A is read instead. Rows whose file
         ''' does not exist are reported and dropped.
         ''' </summary>
-        Private Sub SetXrefs(xrefs1 As String(,))
+        Private Sub SetXrefs(xrefsTab As String(,))
 
             Dim indexPath, indexFile, indexLayer, indexX, indexY, indexTags, indexRelPath As Integer
 
@@ -1227,8 +1227,8 @@ Done:
             ' "." is treated as no layer, so the xref keeps no explicit layer.
             If autoCadLayer = "." Then autoCadLayer = ""
 
-            For i = xrefs1.GetLowerBound(1) To xrefs1.GetUpperBound(1)
-                Dim header As String = xrefs1(0, i).ToLower
+            For i = xrefsTab.GetLowerBound(1) To xrefsTab.GetUpperBound(1)
+                Dim header As String = xrefsTab(0, i).ToLower
                 Select Case header
                     Case "xref folder path"
                         indexPath = i
@@ -1249,33 +1249,33 @@ Done:
                 End Select
             Next
             MessageBoxX.Lock(False)
-            Dim row0 As Integer = xrefs1.GetUpperBound(0)
-            For i = 1 To row0
-                Dim Xref1 As New Xref
-                Dim folderVal As String = xrefs1(i, indexPath)
+            Dim lastRow As Integer = xrefsTab.GetUpperBound(0)
+            For i = 1 To lastRow
+                Dim xrefItem As New Xref
+                Dim folderVal As String = xrefsTab(i, indexPath)
                 Try
                     AddFullNameToPath(folderVal)
-                    Dim fileVal As String = xrefs1(i, indexFile)
+                    Dim fileVal As String = xrefsTab(i, indexFile)
                     ' Combine returns just the file name when it is rooted. An empty folder and
                     ' file give "", and that row is skipped silently.
-                    Xref1.filepath = IO.Path.Combine(folderVal, fileVal)
-                    If Xref1.filepath <> "" Then
-                        If Not IO.File.Exists(Xref1.filepath) Then
-                            MessageBoxX.Show("Xref path doesn't exists: " & Xref1.filepath, False, False, False)
+                    xrefItem.filepath = IO.Path.Combine(folderVal, fileVal)
+                    If xrefItem.filepath <> "" Then
+                        If Not IO.File.Exists(xrefItem.filepath) Then
+                            MessageBoxX.Show("Xref path doesn't exists: " & xrefItem.filepath, False, False, False)
                         Else
-                            Xref1.layer = xrefs1(i, indexLayer)
-                            If Xref1.layer = "" Then Xref1.layer = autoCadLayer
-                            Xref1.x = Commons1.ValX(xrefs1(i, indexX), False)
-                            Xref1.y = Commons1.ValX(xrefs1(i, indexY), False)
-                            Xref1.grouptags = xrefs1(i, indexTags)
+                            xrefItem.layer = xrefsTab(i, indexLayer)
+                            If xrefItem.layer = "" Then xrefItem.layer = autoCadLayer
+                            xrefItem.x = Commons1.ValX(xrefsTab(i, indexX), False)
+                            xrefItem.y = Commons1.ValX(xrefsTab(i, indexY), False)
+                            xrefItem.grouptags = xrefsTab(i, indexTags)
 
                             'Relative path
-                            Dim rp As String = xrefs1(i, indexRelPath)
+                            Dim rp As String = xrefsTab(i, indexRelPath)
                             ' Any "y" in the cell turns relative paths on, for example "Yes". A
                             ' blank cell leaves them off.
-                            If rp <> "" Then Xref1.relativepath = rp.ToLower.Contains("y")
+                            If rp <> "" Then xrefItem.relativepath = rp.ToLower.Contains("y")
 
-                            xrefList.Add(Xref1)
+                            xrefList.Add(xrefItem)
                         End If
                     End If
                 Catch ex As System.Exception
@@ -1293,12 +1293,12 @@ Done:
         ''' create the subset, derive the drawing name, handle an existing drawing, create the
         ''' sheet, and add its custom properties. Row 0 holds the headers.
         ''' </summary>
-        Private Function AddSheets(ByRef fLinesCount As Integer, ByRef idx4 As Integer, ByRef sub4 As ACSMCOMPONENTS25Lib.IAcSmSubset, checkedTemplateLayouts As List(Of String), cfgExist As Boolean, cfgVeryified As Boolean) As Boolean
-            Dim fl As Integer
+        Private Function AddSheets(ByRef rowCount As Integer, ByRef idx4 As Integer, ByRef subset As ACSMCOMPONENTS25Lib.IAcSmSubset, checkedTemplateLayouts As List(Of String), cfgExist As Boolean, cfgVeryified As Boolean) As Boolean
+            Dim customPropCount As Integer
             Dim subsetLocation As String
 
             For i = si_sheets.GetLowerBound(0) + 1 To si_sheets.GetUpperBound(0)
-                fl = 0
+                customPropCount = 0
 
                 subsetName = ""
                 subsetLocation = ""
@@ -1318,10 +1318,10 @@ Done:
                 custPropSheet = New String(si_sheets.GetUpperBound(1), 1) {}
 
                 For j = si_sheets.GetLowerBound(1) To si_sheets.GetUpperBound(1)
-                    Dim item1 As String = si_sheets(0, j).Trim.ToUpper
+                    Dim header As String = si_sheets(0, j).Trim.ToUpper
                     Dim cellValue As String = si_sheets(i, j).Trim
 
-                    Select Case item1
+                    Select Case header
                         Case "SHEET NUMBER"
                             sheetNum = cellValue
 
@@ -1372,12 +1372,12 @@ Done:
 
                         Case Else
                             'Custom Sheet Properties
-                            If item1.Contains("XREF GROUP") Then
+                            If header.Contains("XREF GROUP") Then
                                 sheetGroup = cellValue
                             Else
-                                custPropSheet(fl, 0) = si_sheets(0, j).Trim
-                                custPropSheet(fl, 1) = GetvalueOrDefault(si_sheets(i, j))
-                                fl += 1
+                                custPropSheet(customPropCount, 0) = si_sheets(0, j).Trim
+                                custPropSheet(customPropCount, 1) = GetvalueOrDefault(si_sheets(i, j))
+                                customPropCount += 1
                             End If
                     End Select
                 Next
@@ -1385,7 +1385,7 @@ Done:
                 'Create Subset
 
                 Dim errMessage2 As String = ""
-                sub4 = Nothing
+                subset = Nothing
                 If subsetName <> "" Then
                     ' Without a usable subset folder and with no subset-based hierarchy, the
                     ' subset uses the sheet set's new-sheet location.
@@ -1395,7 +1395,7 @@ Done:
                         End If
                     End If
 
-                    sub4 = currentSheetSet.CreateSubSet(subsetName, subsetLocation, errMessage2)
+                    subset = currentSheetSet.CreateSubSet(subsetName, subsetLocation, errMessage2)
                     If errMessage2 <> "" Then MessageBoxShow(errMessage2)
                 End If
 
@@ -1415,19 +1415,19 @@ Done:
                     ' A row with neither title nor file name only sets the subset's default
                     ' template. It is not counted as a sheet.
                     If sheetTitle = "" And sheetDrawingName = "" Then
-                        fLinesCount -= 1
+                        rowCount -= 1
 
-                        If sub4 IsNot Nothing Then
-                            SetDefaultTemplateLayout(sub4, sheetTemplate, sheetTemplateLayout, checkedTemplateLayouts)
+                        If subset IsNot Nothing Then
+                            SetDefaultTemplateLayout(subset, sheetTemplate, sheetTemplateLayout, checkedTemplateLayouts)
                         End If
 
                     Else
                         If sheetTitle = "" Then
-                            fLinesCount -= 1
+                            rowCount -= 1
                             Throw New AcadException(CType(338, ErrorStatus), "Sheet Title missing")
                         End If
 
-                        ' The extension check is case-insensitive. AddSheet1 later removes exactly
+                        ' The extension check is case-insensitive. AddSheet later removes exactly
                         ' 4 characters from the name.
                         If Not sheetDrawingName.ToUpper.EndsWith(".DWG") Then sheetDrawingName &= ".dwg"
 
@@ -1437,23 +1437,23 @@ Done:
 
                         Dim ssSheetsLocation As String
 
-                        If sub4 IsNot Nothing AndAlso sub4.GetNewSheetLocation IsNot Nothing Then
-                            ssSheetsLocation = sub4.GetNewSheetLocation.GetFileName
+                        If subset IsNot Nothing AndAlso subset.GetNewSheetLocation IsNot Nothing Then
+                            ssSheetsLocation = subset.GetNewSheetLocation.GetFileName
                             If Not Directory.Exists(ssSheetsLocation) Then ssSheetsLocation = currentSheetSet.GetSheetSet.GetNewSheetLocation.GetFileName
                         Else
                             ssSheetsLocation = currentSheetSet.GetSheetSet.GetNewSheetLocation.GetFileName
                         End If
 
-                        Dim newxdwgPath As String = ssSheetsLocation & "\" & sheetDrawingName
+                        Dim dwgPath As String = ssSheetsLocation & "\" & sheetDrawingName
 
                         ' Rules for a drawing that already exists on disk. A path already created
-                        ' in this run gets no prompt: AddSheet1 adds another layout to it. A path
+                        ' in this run gets no prompt: AddSheet adds another layout to it. A path
                         ' marked with "-" was kept earlier in the run, so later rows for it are
                         ' skipped entirely.
-                        If File.Exists(newxdwgPath) Then
-                            If createdDwgPaths.Contains("-" & newxdwgPath) Then GoTo NextSheet
-                            If Not createdDwgPaths.Contains(newxdwgPath) Then
-                                Dim overwrite2 As frmMessages.YesNoToAll
+                        If File.Exists(dwgPath) Then
+                            If createdDwgPaths.Contains("-" & dwgPath) Then GoTo NextSheet
+                            If Not createdDwgPaths.Contains(dwgPath) Then
+                                Dim answer As frmMessages.YesNoToAll
                                 ' The dialog is shown only interactively, and only until the user
                                 ' picks YesToAll or NoToAll, which then stick for the rest of the
                                 ' run. In bypass mode no dialog appears, so _overwriteAnswer
@@ -1465,17 +1465,17 @@ Done:
                                     _overwriteAnswer = overwriteForm.res
                                 End If
 
-                                overwrite2 = _overwriteAnswer
+                                answer = _overwriteAnswer
 
-                                If overwrite2 = frmMessages.YesNoToAll.Cancel Then
+                                If answer = frmMessages.YesNoToAll.Cancel Then
                                     SetProgressW(100, "Canceled", True)
                                     Return False
-                                ElseIf overwrite2 = frmMessages.YesNoToAll.NoToAll Or overwrite2 = frmMessages.YesNoToAll.No Then
-' Keeping the file still goes on to CreateSheet. The "-" mark makes AddSheet1 attach the sheet to
+                                ElseIf answer = frmMessages.YesNoToAll.NoToAll Or answer = frmMessages.YesNoToAll.No Then
+' Keeping the file still goes on to CreateSheet. The "-" mark makes AddSheet attach the sheet to
 ' the existing drawing, adding the layout if it is missing, instead of creating a new drawing.
 HaventOver:
                                     MessageBoxShow("Drawing file exists: " & sheetDrawingName)
-                                    createdDwgPaths.Add("-" & newxdwgPath)
+                                    createdDwgPaths.Add("-" & dwgPath)
                                     GoTo CreateSheet
                                 End If
 
@@ -1484,8 +1484,8 @@ HaventOver:
                                     ' first, because an open document would keep the file from
                                     ' being deleted. If deletion fails, the drawing is kept as if
                                     ' No had been answered.
-                                    CloseOpenDrawing(newxdwgPath)
-                                    File.Delete(newxdwgPath)
+                                    CloseOpenDrawing(dwgPath)
+                                    File.Delete(dwgPath)
                                     MessageBoxShow("Existing drawing file is overwritten: " & sheetDrawingName)
                                 Catch ex As System.Exception
                                     MessageBoxShow("Can't overwrite drawing: " & sheetDrawingName & " >>>  Sheet creation skipped: " & sheetTitle)
@@ -1496,26 +1496,26 @@ HaventOver:
 CreateSheet:
                         ' Progress runs from 15 to 90 over the sheets. With 20 sheets, the 10th
                         ' gives 15 + 75*10/20 = 52.5, which CInt rounds to 52.
-                        SetProgressW(15 + CInt(75 * idx4 / fLinesCount), "Create sheets and subsets: " & vbCrLf & sheetNum & " - " & sheetTitle)
+                        SetProgressW(15 + CInt(75 * idx4 / rowCount), "Create sheets and subsets: " & vbCrLf & sheetNum & " - " & sheetTitle)
 
                         'Add Sheet----------------------------------------------------------
-                        SetDefaultTemplateLayout(sub4, sheetTemplate, sheetTemplateLayout, checkedTemplateLayouts)
-                        Dim newSheet1 As ACSMCOMPONENTS25Lib.IAcSmComponent = AddSheet1(sub4, ssSheetsLocation)
+                        SetDefaultTemplateLayout(subset, sheetTemplate, sheetTemplateLayout, checkedTemplateLayouts)
+                        Dim newSheet As ACSMCOMPONENTS25Lib.IAcSmComponent = AddSheet(subset, ssSheetsLocation)
 
                         ' With no subset, the call above set the sheet set's own default template
                         ' to this row's template. This restores the spreadsheet's Sheet Creation
                         ' Template, so later rows without a template use it again. Passing Nothing
                         ' for checkedTemplateLayouts skips the layout existence check.
-                        If sub4 Is Nothing AndAlso sheetTemplate <> "" Then
+                        If subset Is Nothing AndAlso sheetTemplate <> "" Then
                             SetDefaultTemplateLayout(Nothing, scTemplate, scTemplateLayout, Nothing)
                         End If
 
                         'Add Custom Sheet Properties
-                        If newSheet1 IsNot Nothing Then
+                        If newSheet IsNot Nothing Then
                             For j = 0 To custPropSheet.GetUpperBound(0)
                                 Try
                                     If custPropSheet(j, 0) <> "" Then
-                                        currentSheetSet.AddCustomProperty(custPropSheet(j, 0), custPropSheet(j, 1), newSheet1, ACSMCOMPONENTS25Lib.PropertyFlags.CUSTOM_SHEET_PROP)
+                                        currentSheetSet.AddCustomProperty(custPropSheet(j, 0), custPropSheet(j, 1), newSheet, ACSMCOMPONENTS25Lib.PropertyFlags.CUSTOM_SHEET_PROP)
                                     End If
                                 Catch ex As AcadException
                                     If SSCreator.bypass Then
@@ -1526,7 +1526,7 @@ CreateSheet:
                                 End Try
                             Next
                         End If
-                        newSheet1 = Nothing
+                        newSheet = Nothing
                     End If
 
                 Catch ex As AcadException
@@ -1548,18 +1548,18 @@ NextSheet:
         ''' path new to this run is created from the template. A path already used or kept gets the
         ''' layout copied in if missing, is saved, and is then referenced as an existing file.
         ''' </summary>
-        Private Function AddSheet1(sub1 As ACSMCOMPONENTS25Lib.IAcSmSubset, targetLoc As String) As ACSMCOMPONENTS25Lib.IAcSmComponent
+        Private Function AddSheet(subset As ACSMCOMPONENTS25Lib.IAcSmSubset, targetLoc As String) As ACSMCOMPONENTS25Lib.IAcSmComponent
             'Add sheet
-            Dim sheet1 As ACSMCOMPONENTS25Lib.IAcSmComponent = Nothing
+            Dim sheet As ACSMCOMPONENTS25Lib.IAcSmComponent = Nothing
             Dim tempLayoutName As String = sheetTitle
             If sheetLayoutName <> "" Then tempLayoutName = sheetLayoutName
 
             'Find default layout
             Dim layoutToApply As ACSMCOMPONENTS25Lib.AcSmAcDbLayoutReference
-            If sub1 Is Nothing Then
+            If subset Is Nothing Then
                 layoutToApply = currentSheetSet.GetSheetSet.GetDefDwtLayout
             Else
-                layoutToApply = sub1.GetDefDwtLayout
+                layoutToApply = subset.GetDefDwtLayout
                 If layoutToApply Is Nothing OrElse layoutToApply.GetFileName = "" Then
                     layoutToApply = currentSheetSet.GetSheetSet.GetDefDwtLayout
                 End If
@@ -1579,7 +1579,7 @@ NextSheet:
                 If Not createdDwgPaths.Contains(newDwgPath) AndAlso Not createdDwgPaths.Contains("-" & newDwgPath) Then
                     ' An empty last argument means a new drawing is made. The name passed drops
                     ' the last 4 characters, which AddSheets guarantees are ".dwg".
-                    sheet1 = currentSheetSet.AddSheet(sub1, sheetDrawingName.Remove(sheetDrawingName.Length - 4, 4), sheetTitle, sheetNum, si_sheetDesc, si_revisionnb, si_revisiondate, si_purpose, si_category, tempLayoutName, "")
+                    sheet = currentSheetSet.AddSheet(subset, sheetDrawingName.Remove(sheetDrawingName.Length - 4, 4), sheetTitle, sheetNum, si_sheetDesc, si_revisionnb, si_revisiondate, si_purpose, si_category, tempLayoutName, "")
                     createdDwgPaths.Add(newDwgPath)
                 ElseIf layoutToApply Is Nothing Then
                     MessageBoxShow("Can't find layout to create new sheet: " & sheetTitle)
@@ -1626,14 +1626,14 @@ NextSheet:
 
                     'Add sheet to subset
                     Try
-                        sheet1 = currentSheetSet.AddSheet(sub1, sheetDrawingName.Remove(sheetDrawingName.Length - 4, 4), sheetTitle, sheetNum, si_sheetDesc, si_revisionnb, si_revisiondate, si_purpose, si_category, tempLayoutName, targetLoc & "\" & sheetDrawingName)
+                        sheet = currentSheetSet.AddSheet(subset, sheetDrawingName.Remove(sheetDrawingName.Length - 4, 4), sheetTitle, sheetNum, si_sheetDesc, si_revisionnb, si_revisiondate, si_purpose, si_category, tempLayoutName, targetLoc & "\" & sheetDrawingName)
                     Catch ex As System.Exception
                         ed1.WriteMessage(vbNewLine & "Error at AddSheet to subset1: " & ex.Message)
                     End Try
                 End If
 
                 'For xref tag
-                If sheet1 IsNot Nothing AndAlso sheetGroup <> "" Then
+                If sheet IsNot Nothing AndAlso sheetGroup <> "" Then
                     ' The key is lowercased so that sheets placed in the same drawing merge their
                     ' groups regardless of case. Example: groups "A" then "B" become "A,B".
                     newDwgPath = newDwgPath.ToLower
@@ -1644,7 +1644,7 @@ NextSheet:
                     xrefGroupsByDrawing(newDwgPath) = sheetGroup
                 End If
             End If
-            Return sheet1
+            Return sheet
         End Function
         ''' <summary>
         ''' Each drawing is opened once for all of its groups. A failure is reported and the loop
@@ -1654,20 +1654,20 @@ NextSheet:
             'Insert Xrefs in the appropriate layouts---------------------------------
             If xrefGroupsByDrawing.Count = 0 Then Exit Sub
             SetProgressW(80, "Populate Xrefs")
-            Dim count1 As Integer
-            For Each sa1 In xrefGroupsByDrawing.Keys
-                Dim sa2 = xrefGroupsByDrawing(sa1)
+            Dim processed As Integer
+            For Each dwgPath In xrefGroupsByDrawing.Keys
+                Dim groupTags = xrefGroupsByDrawing(dwgPath)
 
                 Try
-                    LoadWriteDwg_InsertXrefs(sa1, sa2)
+                    LoadWriteDwg_InsertXrefs(dwgPath, groupTags)
                 Catch ex As System.Exception
-                    MessageBoxShow("Error when inserting xrefs:" & vbNewLine & "Drawing: " & sa1 & vbNewLine & "Error: " & ex.Message)
+                    MessageBoxShow("Error when inserting xrefs:" & vbNewLine & "Drawing: " & dwgPath & vbNewLine & "Error: " & ex.Message)
                 End Try
 
-                count1 += 1
+                processed += 1
 
                 ' Progress covers 80 to 90. With 4 drawings, the second gives 80 + 2*10/4 = 85.
-                SetProgressW(CInt(80 + count1 * 10 / xrefGroupsByDrawing.Count), "Populate Xrefs done")
+                SetProgressW(CInt(80 + processed * 10 / xrefGroupsByDrawing.Count), "Populate Xrefs done")
             Next
             SetProgressW(90, "Populate Xrefs done")
         End Sub
@@ -1676,7 +1676,7 @@ NextSheet:
         ''' Tags are compared trimmed and case-insensitively, so "A, b" matches an xref tagged
         ''' "B,C". With no match the drawing is left untouched.
         ''' </summary>
-        Private Sub LoadWriteDwg_InsertXrefs(dwgPath1 As String, groupTags As String)
+        Private Sub LoadWriteDwg_InsertXrefs(dwgPath As String, groupTags As String)
             If groupTags = "" Then Exit Sub
 
             Dim xrefs As New List(Of Xref)
@@ -1687,9 +1687,9 @@ NextSheet:
             For Each xr As Xref In xrefList
                 Dim rXtags = xr.grouptags.Split(New String() {","}, System.StringSplitOptions.RemoveEmptyEntries)
                 Dim match As Boolean = False
-                For Each xc In tags
-                    For Each xe In rXtags
-                        If xc.Trim.ToUpper = xe.Trim.ToUpper Then
+                For Each tag In tags
+                    For Each xrefTag In rXtags
+                        If tag.Trim.ToUpper = xrefTag.Trim.ToUpper Then
                             match = True
                             Exit For
                         End If
@@ -1702,10 +1702,10 @@ NextSheet:
                 MessageBoxShow("Xref tags """ & groupTags & """ not found.")
                 Exit Sub
             End If
-            CloseOpenDrawing(dwgPath1)
+            CloseOpenDrawing(dwgPath)
 
             Dim db1 As New Database(False, True)
-            db1.ReadDwgFile(dwgPath1, FileOpenMode.OpenForReadAndWriteNoShare, True, "")
+            db1.ReadDwgFile(dwgPath, FileOpenMode.OpenForReadAndWriteNoShare, True, "")
 
             Using db1
                 Using trans1 As Transaction = db1.TransactionManager.StartTransaction
@@ -1723,12 +1723,12 @@ NextSheet:
         ''' <summary>
         ''' Close dwgpath if opened
         ''' </summary>
-        ''' <param name="dwgPath1"></param>
-        Public Sub CloseOpenDrawing(dwgPath1 As String)
-            dwgPath1 = dwgPath1.ToLower
-            For Each doc2b1 As Document In Core.Application.DocumentManager
-                If doc2b1.IsNamedDrawing AndAlso doc2b1.Name.ToLower = dwgPath1 Then
-                    DocumentExtension.CloseAndDiscard(doc2b1)
+        ''' <param name="dwgPath"></param>
+        Public Sub CloseOpenDrawing(dwgPath As String)
+            dwgPath = dwgPath.ToLower
+            For Each doc As Document In Core.Application.DocumentManager
+                If doc.IsNamedDrawing AndAlso doc.Name.ToLower = dwgPath Then
+                    DocumentExtension.CloseAndDiscard(doc)
                     ' If the last document was closed, a blank one is opened. Later code
                     ' (SetProgressW, MessageBoxShow) reads MdiActiveDocument.Editor, and ed1 is
                     ' refreshed to match.
@@ -1741,73 +1741,73 @@ NextSheet:
             Next
         End Sub
         Public Sub InsertXrefBlock(db As Database, trans As Transaction, xrefItem As Xref)
-            Dim bk1 As BlockTableRecord = Nothing
-            Dim bt1 As BlockTable = trans.GetObject(db.BlockTableId, OpenMode.ForRead)
+            Dim block As BlockTableRecord = Nothing
+            Dim blocks As BlockTable = trans.GetObject(db.BlockTableId, OpenMode.ForRead)
 
-            Dim btrPS1 As BlockTableRecord = Nothing
+            Dim xrefBlock As BlockTableRecord = Nothing
 
             'Scan model
-            For Each xrefId1 As ObjectId In bt1
+            For Each id As ObjectId In blocks
                 Try
-                    bk1 = trans.GetObject(xrefId1, OpenMode.ForRead)
+                    block = trans.GetObject(id, OpenMode.ForRead)
                     Try
-                        If bk1.XrefStatus <> XrefStatus.NotAnXref Then
+                        If block.XrefStatus <> XrefStatus.NotAnXref Then
 
                             ' The xref already attached under this file's name is used again.
-                            If bk1.Name.Equals(Path.GetFileNameWithoutExtension(xrefItem.filepath), StringComparison.OrdinalIgnoreCase) Then btrPS1 = bk1
+                            If block.Name.Equals(Path.GetFileNameWithoutExtension(xrefItem.filepath), StringComparison.OrdinalIgnoreCase) Then xrefBlock = block
                         End If
                     Catch : End Try
                 Catch : End Try
             Next
 
             'Attach Xrefs
-            If btrPS1 IsNot Nothing Then
-                If btrPS1.GetBlockReferenceIds(False, False).Count > 0 Then Exit Sub
+            If xrefBlock IsNot Nothing Then
+                If xrefBlock.GetBlockReferenceIds(False, False).Count > 0 Then Exit Sub
             Else
                 ' The xref block is named after the file without its extension: "Base.dwg" gives
                 ' "Base". It is always inserted in model space at (x, y, 0).
-                Dim idx22 As ObjectId = db.AttachXref(xrefItem.filepath, Path.GetFileNameWithoutExtension(xrefItem.filepath))
-                If Not idx22.IsValid Then MessageBoxShow("Invalid Xref: " & xrefItem.filepath) : Exit Sub
-                btrPS1 = trans.GetObject(idx22, OpenMode.ForRead)
+                Dim xrefId As ObjectId = db.AttachXref(xrefItem.filepath, Path.GetFileNameWithoutExtension(xrefItem.filepath))
+                If Not xrefId.IsValid Then MessageBoxShow("Invalid Xref: " & xrefItem.filepath) : Exit Sub
+                xrefBlock = trans.GetObject(xrefId, OpenMode.ForRead)
 
                 ' This must follow the attach, because the path is rewritten relative to the host
                 ' drawing's file name.
-                If xrefItem.relativepath Then ChangePathToRelative(btrPS1, db)
+                If xrefItem.relativepath Then ChangePathToRelative(xrefBlock, db)
             End If
 
-            Dim blkref1 As New BlockReference(New Point3d(xrefItem.x, xrefItem.y, 0), btrPS1.Id)
+            Dim xrefReference As New BlockReference(New Point3d(xrefItem.x, xrefItem.y, 0), xrefBlock.Id)
 
             'Set layer
             If xrefItem.layer <> "" Then
-                Dim tb1 As LayerTable = trans.GetObject(db.LayerTableId, OpenMode.ForRead)
-                Dim idr12 As ObjectId
-                If tb1.Has(xrefItem.layer) Then
-                    idr12 = tb1(xrefItem.layer)
+                Dim layers As LayerTable = trans.GetObject(db.LayerTableId, OpenMode.ForRead)
+                Dim layerId As ObjectId
+                If layers.Has(xrefItem.layer) Then
+                    layerId = layers(xrefItem.layer)
                 Else
                     Try
-                        Dim rc2 As New LayerTableRecord
-                        rc2.Name = xrefItem.layer
-                        tb1.UpgradeOpen()
-                        idr12 = tb1.Add(rc2)
-                        trans.AddNewlyCreatedDBObject(rc2, True)
+                        Dim newLayer As New LayerTableRecord
+                        newLayer.Name = xrefItem.layer
+                        layers.UpgradeOpen()
+                        layerId = layers.Add(newLayer)
+                        trans.AddNewlyCreatedDBObject(newLayer, True)
                     Catch ex As System.Exception
                         MessageBoxShow("Invalid Xref layer: " & xrefItem.layer & " >>> " & ex.Message) : Exit Sub
                     End Try
                 End If
-                blkref1.LayerId = idr12
+                xrefReference.LayerId = layerId
             End If
 
             'Open model space to write xrefs into drawing
-            Dim btrMS As BlockTableRecord = trans.GetObject(bt1(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-            btrMS.AppendEntity(blkref1)
-            trans.AddNewlyCreatedDBObject(blkref1, True)
+            Dim btrMS As BlockTableRecord = trans.GetObject(blocks(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+            btrMS.AppendEntity(xrefReference)
+            trans.AddNewlyCreatedDBObject(xrefReference, True)
         End Sub
-        Private Sub ChangePathToRelative(bk1 As BlockTableRecord, db As Database)
-            If bk1.IsWriteEnabled = False Then bk1.UpgradeOpen()
-            Dim fp1 = bk1.PathName
+        Private Sub ChangePathToRelative(xrefBlock As BlockTableRecord, db As Database)
+            If xrefBlock.IsWriteEnabled = False Then xrefBlock.UpgradeOpen()
+            Dim fp1 = xrefBlock.PathName
             Dim f2 = db.Filename
             Dim relpath = FilePathTool.FixPath2Relative(fp1, f2, FilePathTool.RelativePathFormat.Dot)
-            bk1.PathName = relpath
+            xrefBlock.PathName = relpath
         End Sub
         ''' <summary>
         ''' This sets the default template layout (SetDefDwtLayout) on the given subset, or on the
@@ -1848,11 +1848,11 @@ NextSheet:
                 If exists Then
                     ' The sheet set database must be locked while the default layout is changed.
                     currentSheetSet.LockDatabase()
-                    Dim alytDW1 As New ACSMCOMPONENTS25Lib.AcSmAcDbLayoutReference
-                    alytDW1.InitNew(subset)
-                    alytDW1.SetName(layoutname)
-                    alytDW1.SetFileName(layoutFilename)
-                    subset.SetDefDwtLayout(alytDW1)
+                    Dim layout As New ACSMCOMPONENTS25Lib.AcSmAcDbLayoutReference
+                    layout.InitNew(subset)
+                    layout.SetName(layoutname)
+                    layout.SetFileName(layoutFilename)
+                    subset.SetDefDwtLayout(layout)
                     currentSheetSet.UnlockDatabase()
                 End If
             End If
