@@ -67,7 +67,7 @@ Friend Class SheetSetMerger
                                       Result)
                     Catch ex As Exception
                         Result = "Error: " & ex.Message
-                        LogResult = LogResult & Chr(13) & Chr(10) & Result
+                        LogResult = LogResult & vbCrLf & Result
                     End Try
                 End If
 
@@ -82,7 +82,7 @@ Friend Class SheetSetMerger
                 End Try
 
                 LogResult = LogResult &
-                            "Merge " & Chr(34) & FileIO.FileSystem.GetName(xmlAddToTemp) & Chr(34) & ":" & vbNewLine &
+                            "Merge " & ControlChars.Quote & FileIO.FileSystem.GetName(xmlAddToTemp) & ControlChars.Quote & ":" & vbNewLine &
                             "----------" & vbNewLine &
                             Result & vbNewLine & vbNewLine
             Next
@@ -219,18 +219,18 @@ Friend Class SheetSetMerger
     ''' <summary>
     ''' Used for sheets. Both Number and Title must match exactly, with case counted.
     ''' </summary>
-    Private Shared Function IsSameNode_Subset(ByVal node1 As XmlNode,
-                                              ByVal node2 As XmlNode) As Boolean
-        Dim Number As String = GetPropertyValue(node1, "Number")
-        Dim Title As String
+    Private Shared Function IsSameNode_Sheet(ByVal node1 As XmlNode,
+                                             ByVal node2 As XmlNode) As Boolean
+        Dim value1 As String = GetPropertyValue(node1, "Number")
+        Dim value2 As String
 
-        Title = GetPropertyValue(node2, "Number")
-        If Number <> Title Then Return False
+        value2 = GetPropertyValue(node2, "Number")
+        If value1 <> value2 Then Return False
 
-        Number = GetPropertyValue(node1, "Title")
-        Title = GetPropertyValue(node2, "Title")
+        value1 = GetPropertyValue(node1, "Title")
+        value2 = GetPropertyValue(node2, "Title")
 
-        If Number <> Title Then Return False
+        If value1 <> value2 Then Return False
 
         Return True
 
@@ -296,14 +296,6 @@ Friend Class SheetSetMerger
         'Go through all node to populate existing ID list
         CollectIds(xmlSheetSetMaster)
 
-        Dim Original_SS_ID As String = GetOrSetId(xmlSheetSetMaster)
-        Dim Add_To_SS_ID As String = GetOrSetId(xmlSheetSet)
-        Dim RepR As Boolean = False
-
-        If Original_SS_ID = Add_To_SS_ID Then
-            RepR = False
-        End If
-
         ' References come only from the source and IDs only from the destination.
         ' RenameDuplicateIds also adds the IDs it creates.
         MergeNodes(xmlSheetSetMaster,
@@ -362,7 +354,7 @@ Friend Class SheetSetMerger
     ''' Only direct children are checked. Container names from mvarGuidNode are later recursed into,
     ''' and mvarChildIDList names are matched as leaves.
     ''' </summary>
-    Public Shared Function GetMatchingChildren(ByVal xmlMasterNode As XmlNode)
+    Public Shared Function GetMatchingChildren(ByVal xmlMasterNode As XmlNode) As List(Of XmlNode)
         Try
             Dim children As New List(Of XmlNode)
 
@@ -408,11 +400,8 @@ Friend Class SheetSetMerger
     ''' </summary>
     Private Shared Sub MergeNodes(ByVal xmlMasterNode As XmlNode,
                                   ByVal xmlAddToNode As XmlNode)
-        Dim Children_MasterNode As New List(Of XmlNode)
-        Dim Children_AddToNode As New List(Of XmlNode)
-
-        Children_MasterNode = GetMatchingChildren(xmlMasterNode)
-        Children_AddToNode = GetMatchingChildren(xmlAddToNode)
+        Dim Children_MasterNode As List(Of XmlNode) = GetMatchingChildren(xmlMasterNode)
+        Dim Children_AddToNode As List(Of XmlNode) = GetMatchingChildren(xmlAddToNode)
 
         For Each addToNode As XmlNode In Children_AddToNode
             Dim MasterNode_Match As XmlNode = Nothing
@@ -426,8 +415,6 @@ Friend Class SheetSetMerger
                     Dim newID As String = GetOrSetId(addToNode)
 
                     If oldID <> newID Then
-                        Dim NewBefore As New KeyValuePair(Of String, String)(oldID, newID)
-
                         RetargetReference(oldID, newID)
                     End If
 
@@ -528,8 +515,8 @@ Friend Class SheetSetMerger
                                        ByVal node2 As XmlNode) As Boolean
         Select Case node1.Name
             Case "AcSmSheet"
-                Return IsSameNode_Subset(node1,
-                                         node2)
+                Return IsSameNode_Sheet(node1,
+                                        node2)
             Case "AcSmSubset"
                 ' Subsets and view categories match on Name without case. Two nodes that both lack
                 ' it count as equal.
