@@ -43,7 +43,7 @@ Public Class Commands
         End If
         ' Secure loading is turned off so that NETLOAD of this assembly is not blocked, and then
         ' the previous value is restored.
-        scriptcode = $"(setq temp (getvar 'secureload))(setvar 'secureload 0)(command ""._netload"" ""{System.IO.Path.Combine(myAssembly)}"")(setvar 'secureload temp)"
+        scriptcode = $"(setq temp (getvar 'secureload))(setvar 'secureload 0)(command ""._netload"" ""{myAssembly}"")(setvar 'secureload temp)"
 
         ' Create a process start info object
         Dim psi As New ProcessStartInfo(accorepath, "")
@@ -141,7 +141,6 @@ Public Class Commands
     ''' <returns></returns>
     Public Shared Function InitAllProducts() As List(Of String)
         Dim accorePaths As New List(Of String)
-        Dim productName As String = String.Empty
 
         Dim hklm As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
         Dim keyLocation As String = "Software\Autodesk\AutoCAD\"
@@ -195,15 +194,12 @@ Public Class Commands
         Dim keyValue As String = Key.GetValue("AcadLocation")
 
         If keyValue <> "" Then
-            Dim instDir = keyValue.ToString
-            Dim prodName As String = String.Empty
+            Dim instDir = keyValue
 
             ' A product counts only when ProductName is also present. The path is built from
             ' AcadLocation alone.
             keyValue = Key.GetValue("ProductName")
             If keyValue <> "" Then
-                prodName = keyValue.ToString
-
                 Dim path As String = System.IO.Path.Combine(instDir, "accoreconsole.exe")
                 Return path
             End If

@@ -148,11 +148,8 @@ Public Class Commons6
 
     <Autodesk.AutoCAD.Runtime.CommandMethod("JTBWPLUGINS", "OUTPUTBLOCKNAMES", Autodesk.AutoCAD.Runtime.CommandFlags.Modal)> _
     Public Shared Sub CmdGetBlocks()
-        'Create the editor object
-        Dim ed As Editor = ThisEditor()
         ' Writing is done by the console session that loaded this assembly. Each name is ended by
         ' vbNewLine so that RunAccore can split the file back into lines.
-        Dim jsonPath As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "input.json")
         Dim jsonOutPath As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "output.json")
 
         Using trx As Transaction = NewTrans()
@@ -214,7 +211,6 @@ Public Class Commons6
         Using trx As Transaction = NewTrans()
             Dim acadDrawing As New AcadDrawing(ThisDatabase, trx)
             Dim result As String = ""
-            Dim b As BlockTable = acadDrawing.Blocks(OpenMode.ForRead)
             For Each Item As DictionaryEntry In acadDrawing.Layouts(OpenMode.ForRead)
                 Dim lout As Layout = trx.GetObject(CType(Item.Value, ObjectId), OpenMode.ForRead)
                 ' The model layout is skipped, so only paper space layouts are listed. The
