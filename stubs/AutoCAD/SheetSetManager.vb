@@ -183,14 +183,10 @@ Namespace ACSMCOMPONENTS25Lib
         Function GetResources() As AcSmResources
     End Interface
 
-    Public Interface IAcSmSheetSet2
-        Inherits IAcSmSheetSet
-    End Interface
-
     ''' <summary>The sheet set, a subset or a sheet, by its element's name.</summary>
     Public Class AcSmComponent
         Inherits AcSmPersist
-        Implements IAcSmSheetSet2, IAcSmSheet
+        Implements IAcSmSheetSet, IAcSmSheet
         Friend Sub New(e As XmlElement)
             Element = e
         End Sub

@@ -43,7 +43,6 @@ Partial Public Class Sheetset
 
         LockDatabase()
         m_SheetSet = m_SheetSetDatabase.GetSheetSet()
-        Dim m_SheetSet2 As ACSMCOMPONENTS25Lib.IAcSmSheetSet2 = m_SheetSetDatabase.GetSheetSet()
         UnlockDatabase()
     End Sub
 
@@ -78,7 +77,7 @@ Partial Public Class Sheetset
                 Else
                     subset_current = subset_parent & "/" & subset_element
                 End If
-                ' Check If subset alrealsy exists or not
+                ' Check If subset already exists or not
                 If _mCollection.Contains(subset_current.ToUpper()) Then
                     parentSubset = _mCollection(subset_current.ToUpper())
                     If new_subset_location <> "" Then
@@ -86,7 +85,7 @@ Partial Public Class Sheetset
                     End If
                 Else
                     ' This must be read before the next line replaces parentSubset with the child.
-                    Dim parent_newSheerLocation As String = parentSubset.GetNewSheetLocation().GetFileName()
+                    Dim parent_newSheetLocation As String = parentSubset.GetNewSheetLocation().GetFileName()
 
                     parentSubset = parentSubset.CreateSubset(subset_element, "")
                     _mCollection.Add(Item:=parentSubset, Key:=subset_current.ToUpper())
@@ -114,7 +113,7 @@ Partial Public Class Sheetset
                     If (new_subset_location <> "") Then
                         new_subset_location_subfolder = new_subset_location
                     ElseIf (NewSheetLocatesInSubSetFolder) Then
-                        new_subset_location_subfolder = Path.Combine(parent_newSheerLocation, subset_element)
+                        new_subset_location_subfolder = Path.Combine(parent_newSheetLocation, subset_element)
                         Try
                             ' Create subset location if not exists
                             If Not Directory.Exists(new_subset_location_subfolder) Then
